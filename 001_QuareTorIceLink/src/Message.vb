@@ -45,7 +45,7 @@ Public Class Message
     Private _status_message As String
 
     Public Sub New()
-        _device_id = IIf(IceCache.Devices.CurrentDevice Is Nothing, 0, IceCache.Devices.CurrentDevice.Id)
+        _device_id = If(IceCache.Devices.CurrentDevice Is Nothing, 0US, IceCache.Devices.CurrentDevice.Id)
         ' New messages start as a plain reply with only the new-format bit set. Subclasses set
         ' the real type after this runs.
         _message_type = MT_NEW_FORMAT
@@ -1183,6 +1183,136 @@ Public Class SendFilerStateRequest
     End Sub
 End Class
 
+
+' SendSchedulerStateRequest carries the outbox: uint16 count, each TaskStatus, uint16 metadata
+' count, laid out as SendFilerStateRequest does for filer jobs.
+Public Class SendSchedulerStateRequest
+    Inherits Message
+    Protected _count As UInt16
+    Protected _statii As New IceTypeCollection(Of TaskStatus)
+    Protected _metadata_count As UInt16
+
+    Public Sub New()
+        messageType = MT_REQUEST Or MT_SEND_SCHEDULER_STATE
+        _count = 0
+        _metadata_count = 0
+    End Sub
+
+    Public Sub New(inStream As Stream)
+        Read(inStream)
+    End Sub
+
+    Public Overrides Function Size() As Long
+        Dim totalSize As Long = MyBase.Size() + Len(_count)
+        For Each ts As TaskStatus In _statii
+            totalSize += ts.Size()
+        Next
+        Return totalSize + Len(_metadata_count)
+    End Function
+
+    Public Overrides Sub Read(inStream As Stream)
+        MyBase.Read(inStream)
+        _count = GetU16(inStream)
+        For ii As UInt16 = 1 To _count
+            _statii.Add(New TaskStatus(inStream))
+        Next
+        _metadata_count = GetU16(inStream)
+    End Sub
+
+    Public Overrides Sub Write(outStream As Stream)
+        MyBase.Write(outStream)
+        PutU16(outStream, _count)
+        For Each ts As TaskStatus In _statii
+            ts.Write(outStream)
+        Next
+        PutU16(outStream, _metadata_count)
+    End Sub
+
+    Public Overrides Sub Dump(log As Logging.Logger)
+        MyBase.Dump(log)
+        For Each ts As TaskStatus In _statii
+            ts.Dump(log)
+        Next
+    End Sub
+
+    Public ReadOnly Property Count As Integer
+        Get
+            Return _count
+        End Get
+    End Property
+
+    Public ReadOnly Property Statii As IceTypeCollection(Of TaskStatus)
+        Get
+            Return _statii
+        End Get
+    End Property
+
+    Public Sub AddRange(col As IceTypeCollection(Of TaskStatus))
+        _statii.AddRange(col)
+        _count = CType(_statii.Count, UInt16)
+    End Sub
+End Class
+
+''' <summary>
+''' Status message paired with a scheduler task; on the wire the message string comes first, then
+''' the task.
+''' </summary>
+Public Class TaskStatus
+    Inherits IceType
+
+    Protected _message As String
+    Protected _task As SchedulerTask
+
+    Public Sub New()
+    End Sub
+
+    Public Sub New(task As SchedulerTask, message As String)
+        _task = task
+        _message = message
+    End Sub
+
+    Public Sub New(inStream As Stream)
+        Read(inStream)
+    End Sub
+
+    Public Overrides Function Size() As Long
+        Return 4 + SafeLength(_message) + _task.Size()
+    End Function
+
+    Public Overrides Sub Write(outStream As Stream)
+        PutString(outStream, _message)
+        _task.Write(outStream)
+    End Sub
+
+    Public Overrides Sub Read(inStream As Stream)
+        _message = GetString(inStream)
+        _task = New SchedulerTask(inStream)
+    End Sub
+
+    Public Overrides Sub Dump(log As Logging.Logger)
+        _task.Dump(log)
+        log.Debug("TaskStatus({0})", _message)
+    End Sub
+
+    Public Property Message As String
+        Get
+            Return _message
+        End Get
+        Set(value As String)
+            _message = value
+        End Set
+    End Property
+
+    Public ReadOnly Property Task As SchedulerTask
+        Get
+            Return _task
+        End Get
+    End Property
+
+    Public Overrides Function GetStorageKey() As String
+        Return String.Format("t{0}", _task.GetStorageKey)
+    End Function
+End Class
 
 ' SendSchedulerStateReply contains one value: uint8 - count
 ' count indicates the number of tasks waiting in the scheduler inbox queue ready to be scheduled.

@@ -76,13 +76,13 @@ Public Class Client
         ' * Use Windows 7 support if we're using Windows 7 or newer
         ' * Don't support other/unknown operating systems
         Select Case Common.GetOSType()
-            Case Common.OSType.OSTypeWinXP
+            Case Common.OSType.WindowsXP
                 _media_center = CreateInstance(Of MediaCenter)("QuareTor.Interactive.WinXP", "QuareTor.Interactive.MediaCenter_WinXP")
-            Case Common.OSType.OSTypeVista
+            Case Common.OSType.WindowsVista
                 _media_center = CreateInstance(Of MediaCenter)("QuareTor.Interactive.Vista", "QuareTor.Interactive.MediaCenter_Vista")
-            Case Common.OSType.OSTypeWin7
+            Case Common.OSType.Windows7
                 _media_center = CreateInstance(Of MediaCenter)("QuareTor.Interactive.Win7", "QuareTor.Interactive.MediaCenter_Win7")
-            Case Common.OSType.OSTypeWin8
+            Case Common.OSType.Windows8
                 _media_center = CreateInstance(Of MediaCenter)("QuareTor.Interactive.Win7", "QuareTor.Interactive.MediaCenter_Win7")
             Case Else
                 _media_center = Nothing
@@ -356,8 +356,8 @@ Public Class Client
     Private Function GetOriginalTask(ByVal forget_task As SchedulerTask) As SchedulerTask
 
         If forget_task Is Nothing Then Return Nothing
-        If forget_task.TaskType <> SchedulerTask.Types.Container_Type Then Return Nothing
-        If forget_task.TaskAction <> SchedulerTask.Actions.Forget_Action Then Return Nothing
+        If forget_task.TaskType <> SchedulerTask.SchedulerTaskType.TT_TIMER Then Return Nothing
+        If forget_task.TaskAction <> SchedulerTask.SchedulerTaskAction.TA_FORGET Then Return Nothing
 
         Dim forget_action As SchedulerTaskForgetActionData = TryCast(forget_task.ActionData, SchedulerTaskForgetActionData)
         If forget_action Is Nothing Then Return Nothing
@@ -375,8 +375,8 @@ Public Class Client
         SyncLock IceCache.Lock
             For Each forget_task As SchedulerTask In IceCache.SchedulerInbox
                 ' Look for forget/forget_task actions
-                If forget_task.TaskType <> SchedulerTask.Types.Container_Type Then Continue For
-                If forget_task.TaskAction <> SchedulerTask.Actions.Forget_Action Then Continue For
+                If forget_task.TaskType <> SchedulerTask.SchedulerTaskType.TT_TIMER Then Continue For
+                If forget_task.TaskAction <> SchedulerTask.SchedulerTaskAction.TA_FORGET Then Continue For
 
                 Dim original_task As SchedulerTask = GetOriginalTask(forget_task)
 
@@ -399,8 +399,8 @@ Public Class Client
             ' Look for matching tasks and build up a removal list
             For Each schedule_task As SchedulerTask In IceCache.SchedulerInbox
                 ' Look for record tasks
-                If schedule_task.TaskType <> SchedulerTask.Types.Container_Type Then Continue For
-                If schedule_task.TaskAction <> SchedulerTask.Actions.Record_Action Then Continue For
+                If schedule_task.TaskType <> SchedulerTask.SchedulerTaskType.TT_TIMER Then Continue For
+                If schedule_task.TaskAction <> SchedulerTask.SchedulerTaskAction.TA_RECORD Then Continue For
 
                 ' Verify the inbox item has a localurl
                 Dim action_data As SchedulerTaskRecordActionData = TryCast(schedule_task.ActionData, SchedulerTaskRecordActionData)
@@ -452,7 +452,7 @@ Public Class Client
                 End SyncLock
 
                 ' Select task type
-                If (schedule_task.TaskType = SchedulerTask.Types.Container_Type) Then
+                If (schedule_task.TaskType = SchedulerTask.SchedulerTaskType.TT_TIMER) Then
                     ProcessTimerTask(schedule_task)
                 End If
             End While
@@ -480,11 +480,11 @@ Public Class Client
 
         Try
             Select Case task.TaskAction
-                Case SchedulerTask.Actions.Guide_Action
+                Case SchedulerTask.SchedulerTaskAction.TA_VIEW
                     Common.Log.Debug("A view action is not supported in this version")
-                Case SchedulerTask.Actions.Record_Action
+                Case SchedulerTask.SchedulerTaskAction.TA_RECORD
                     _media_center.ScheduleRecording(task)
-                Case SchedulerTask.Actions.Forget_Action
+                Case SchedulerTask.SchedulerTaskAction.TA_FORGET
                     _media_center.CancelRecording(task)
             End Select
         Catch ex As Exception
@@ -1157,7 +1157,7 @@ Public Class Client
             Common.Log.Info("Task {0} was scheduled", task.Uid)
 
             ' Update the queue
-            task.TaskState = SchedulerTask.State.Scheduled_State
+            task.TaskState = SchedulerTask.SchedulerTaskState.TS_PENDING
             IceCache.SchedulerQueue.AddUnique(task)
             IceCache.SchedulerQueue.Save()
 
@@ -1175,7 +1175,7 @@ Public Class Client
             Common.Log.Info("Task {0} is recording", task.Uid)
 
             ' Update the queue
-            task.TaskState = SchedulerTask.State.Recording_State
+            task.TaskState = SchedulerTask.SchedulerTaskState.TS_RUNNING
             IceCache.SchedulerQueue.Save()
 
             IceCache.SchedulerOutbox.Post(task, "Recording")
@@ -1192,8 +1192,8 @@ Public Class Client
             Common.Log.Info("Task {0} was cancelled", task.Uid)
 
             ' Update the queue
-            task.TaskState = SchedulerTask.State.Cancelled_State
-            task.TaskAction = SchedulerTask.Actions.Forget_Action
+            task.TaskState = SchedulerTask.SchedulerTaskState.TS_COMPLETED
+            task.TaskAction = SchedulerTask.SchedulerTaskAction.TA_FORGET
             task.ActionData = New SchedulerTaskForgetActionData()
             IceCache.SchedulerQueue.Remove(task)
             IceCache.SchedulerQueue.Save()
@@ -1210,7 +1210,7 @@ Public Class Client
             Common.Log.Info("Task {0} has completed", task.Uid)
 
             ' Update the queue
-            task.TaskState = SchedulerTask.State.Cancelled_State
+            task.TaskState = SchedulerTask.SchedulerTaskState.TS_COMPLETED
             IceCache.SchedulerQueue.Remove(task)
             IceCache.SchedulerQueue.Save()
 
@@ -1226,7 +1226,7 @@ Public Class Client
             Common.Log.Info("Task {0} has failed - {1}", task.Uid, message)
 
             ' Update the queue
-            task.TaskState = SchedulerTask.State.Failed_State
+            task.TaskState = SchedulerTask.SchedulerTaskState.TS_FAILED
             IceCache.SchedulerQueue.Remove(task)
             IceCache.SchedulerQueue.Save()
 
@@ -1239,8 +1239,8 @@ Public Class Client
 
     Public Sub OnTaskDeferred(ByVal task As IceLink.SchedulerTask) Handles _media_center.OnTaskDeferred
         ' Only defer record tasks
-        If task.TaskType <> SchedulerTask.Types.Container_Type Then Exit Sub
-        If task.TaskAction <> SchedulerTask.Actions.Record_Action Then Exit Sub
+        If task.TaskType <> SchedulerTask.SchedulerTaskType.TT_TIMER Then Exit Sub
+        If task.TaskAction <> SchedulerTask.SchedulerTaskAction.TA_RECORD Then Exit Sub
 
         Dim data As SchedulerTimerTaskData = TryCast(task.TaskData, SchedulerTimerTaskData)
         If data Is Nothing Then Exit Sub
@@ -1271,8 +1271,8 @@ Public Class Client
             Common.Log.Debug("Task {0} was not cancelled - {1}", task.Uid, message)
 
             ' Update the queue
-            task.TaskState = SchedulerTask.State.Failed_State
-            task.TaskAction = SchedulerTask.Actions.Forget_Action
+            task.TaskState = SchedulerTask.SchedulerTaskState.TS_FAILED
+            task.TaskAction = SchedulerTask.SchedulerTaskAction.TA_FORGET
             task.ActionData = New SchedulerTaskForgetActionData()
             IceCache.SchedulerQueue.Remove(task)
             IceCache.SchedulerQueue.Save()

@@ -85,7 +85,7 @@ Partial Public Class MainForm
     ''' instead. On a real exit the tray icon is hidden first so it does not linger in the
     ''' notification area after the process ends.
     ''' </summary>
-    Private Sub MainForm_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs)
+    Private Sub MainForm_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles Me.FormClosing
         If Not _terminating Then
             e.Cancel = True
             HideWindow()
@@ -96,7 +96,7 @@ Partial Public Class MainForm
     End Sub
 
     ' Process Windows messages
-    Protected Overrides Sub WndProc(ByRef m As Message)
+    Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
         ' Msg is a signed Integer and VB conversions are checked, so casting a negative value to
         ' UInteger would throw OverflowException. This guard lets only positive messages reach the
         ' cast. Every message, including the two custom ones, still goes on to MyBase.WndProc.

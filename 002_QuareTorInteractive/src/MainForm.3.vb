@@ -513,7 +513,7 @@ Partial Public Class MainForm
     Private Sub PrepadSoftRadioButton_CheckedChanged(
         ByVal sender As System.Object,
         ByVal e As System.EventArgs
-    )
+    ) Handles PrepadSoftRadioButton.CheckedChanged
 
         If _ignore_events Then
             Exit Sub
@@ -525,7 +525,7 @@ Partial Public Class MainForm
     Private Sub PrepadHardRadioButton_CheckedChanged(
         ByVal sender As System.Object,
         ByVal e As System.EventArgs
-    )
+    ) Handles PrepadHardRadioButton.CheckedChanged
 
         If _ignore_events Then
             Exit Sub
@@ -537,7 +537,7 @@ Partial Public Class MainForm
     Private Sub PostpadSoftRadioButton_CheckedChanged(
         ByVal sender As System.Object,
         ByVal e As System.EventArgs
-    )
+    ) Handles PostpadSoftRadioButton.CheckedChanged
 
         If _ignore_events Then
             Exit Sub
@@ -549,7 +549,7 @@ Partial Public Class MainForm
     Private Sub PostpadHardRadioButton_CheckedChanged(
         ByVal sender As System.Object,
         ByVal e As System.EventArgs
-    )
+    ) Handles PostpadHardRadioButton.CheckedChanged
 
         If _ignore_events Then
             Exit Sub
@@ -620,7 +620,7 @@ Partial Public Class MainForm
                     style.BackColor = WARNING_COLOR
                     style.ForeColor = Color.Black
 
-                Case Logger.LogLevels.Err
+                Case Logger.LogLevels.Error
                     style.BackColor = ERROR_COLOR
 
                     ' Error rows use the selection fore colour so the text stays readable on

@@ -42,7 +42,7 @@ Partial Public Class MainForm
             Return True
         Catch e As Exception
             Log.Error("failed to execute {0}", cmd)
-            Log.Exception(e, Logging.Logger.LogLevels.WARN)
+            Log.Exception(e, Logging.Logger.LogLevels.Warning)
         End Try
 
         Return False

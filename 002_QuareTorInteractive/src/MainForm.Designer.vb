@@ -166,7 +166,7 @@ Partial Class MainForm
         '
         Me.headingPicture.BackColor = System.Drawing.Color.FromArgb(CType(CType(13, Byte), Integer), CType(CType(16, Byte), Integer), CType(CType(23, Byte), Integer))
         Me.headingPicture.BackgroundImageLayout = System.Windows.Forms.ImageLayout.None
-        Me.headingPicture.Image = My.ProjectResources.Resources.SplashImage
+        Me.headingPicture.Image = My.Resources.Resources.SplashImage
         Me.headingPicture.Location = New System.Drawing.Point(0, 0)
         Me.headingPicture.Margin = New System.Windows.Forms.Padding(2, 2, 2, 2)
         Me.headingPicture.Name = "headingPicture"
@@ -972,7 +972,7 @@ Partial Class MainForm
         '
         Me.logoPicture.Anchor = System.Windows.Forms.AnchorStyles.Right
         Me.logoPicture.BackgroundImageLayout = System.Windows.Forms.ImageLayout.None
-        Me.logoPicture.Image = My.ProjectResources.Resources.quaretor_logo
+        Me.logoPicture.Image = My.Resources.Resources.quaretor_logo
         Me.logoPicture.Location = New System.Drawing.Point(377, 12)
         Me.logoPicture.Margin = New System.Windows.Forms.Padding(2, 2, 2, 2)
         Me.logoPicture.Name = "logoPicture"
@@ -1121,7 +1121,7 @@ Partial Class MainForm
         '
         'PictureBox1
         '
-        Me.PictureBox1.Image = My.ProjectResources.Resources.Help
+        Me.PictureBox1.Image = My.Resources.Resources.Help
         Me.PictureBox1.Location = New System.Drawing.Point(434, 18)
         Me.PictureBox1.Margin = New System.Windows.Forms.Padding(2, 2, 2, 2)
         Me.PictureBox1.Name = "PictureBox1"

@@ -119,6 +119,31 @@ Partial Public Class MainForm
 
 #End Region 'Constants
 
+#Region " Construction "
+
+    Public Sub New()
+        InitializeComponent()
+
+        WARNING_COLOR = System.Drawing.Color.LightYellow
+        ERROR_COLOR = System.Drawing.Color.Red
+        NORMAL_COLOR = System.Drawing.SystemColors.ControlText
+        NO_DEVICE_LABEL = "No device - just guide"
+        DEFAULT_DATE_TIME = New DateTime(1970, 1, 1)
+        BALLOON_NOTIFY_TIME = 5000
+
+        notifyIcon.ContextMenuStrip = cxMenuStrip
+    End Sub
+
+    Private Sub MainForm_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
+        InitialiseExceptionHandlers()
+        InitialiseLogging()
+        UpdateForm_All(True)
+        SaveRequired(False)
+        SetTitle()
+    End Sub
+
+#End Region
+
 #Region " Private members "
 
     Private components As System.ComponentModel.IContainer

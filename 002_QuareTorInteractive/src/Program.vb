@@ -35,6 +35,26 @@ Public Class Program
     Private _ice_client As Client = Nothing
     Private _ice_thread As Thread = Nothing
 
+    ' Runs before the main form is made: the data folder must be writable, the saved timers are
+    ' loaded and the client loop starts on its own background thread.
+    Private Sub Program_Startup(ByVal sender As Object, ByVal e As StartupEventArgs)
+        While Not Common.CheckUserAccess()
+            Using dialog As New PermissionsDialog()
+                If dialog.ShowDialog() <> DialogResult.OK Then
+                    e.Cancel = True
+                    Exit Sub
+                End If
+            End Using
+        End While
+
+        TimeTable.LoadAll()
+
+        _ice_client = New Client()
+        _ice_thread = New Thread(AddressOf _ice_client.Run)
+        _ice_thread.IsBackground = True
+        _ice_thread.Start()
+    End Sub
+
     Private Sub Handle_NetworkAvailabilityChanged(sender As Object, e As Devices.NetworkAvailableEventArgs) Handles Me.NetworkAvailabilityChanged
         If _ice_client IsNot Nothing Then
             _ice_client.NetworkChanged(e.IsNetworkAvailable)
