@@ -1,0 +1,20 @@
+#!/usr/bin/env bash
+# Starts QuareTor Interactive under Mono, building it first when needed, with what it needs here:
+# the program's data folder (the installer's job on Windows), the hosts line for the Internet
+# check, MONO_IOMAP for the code's "\" paths, and Xvfb when there is no display.
+set -u
+cd "$(dirname "$0")"
+exe=002_QuareTorInteractive/src/bin/Debug/net48/QuareTorInteractive.exe
+[ -f "$exe" ] || dotnet build QuareTor.slnx -nologo -v q || exit 1
+
+# Application.CommonAppDataPath under Mono, with the version cut to Major.MajorRevision
+mkdir -p "/usr/share/QuareTor/QuareTor Interactive/1.0"
+grep -q "sync.tvlistings.example" /etc/hosts || echo "127.0.0.1 sync.tvlistings.example" >> /etc/hosts
+
+export MONO_IOMAP=all
+if [ -z "${DISPLAY:-}" ]; then
+  Xvfb :99 -screen 0 1280x1024x24 >/dev/null 2>&1 &
+  export DISPLAY=:99
+  sleep 1
+fi
+exec mono "$exe" "$@"
