@@ -13,6 +13,8 @@ if [ -z "${DISPLAY:-}" ]; then
   sleep 1
 fi
 export MONO_IOMAP=all
+# the tests keep their settings apart from the user's
+export MONO_REGISTRY_PATH=$(mktemp -d)
 out=$(mktemp)
 mono "$runner" tests/QuareTor.Tests/bin/Debug/net48/QuareTor.Tests.dll -noshadow -parallel none 2>&1 | tee "$out"
 [ -n "${xvfb:-}" ] && kill "$xvfb"

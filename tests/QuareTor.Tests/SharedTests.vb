@@ -1,0 +1,28 @@
+Public Class SharedTests
+
+    <Fact>
+    Public Sub CryptTurnsTextIntoCipherAndBack()
+        Dim cipher As String = Crypt.enc("s3cret pass")
+        Assert.NotEqual("s3cret pass", cipher)
+        Assert.Equal("s3cret pass", Crypt.decrypt(cipher))
+        Assert.Equal("", Common.Decrypt("not base64!"))
+    End Sub
+
+    <Fact>
+    Public Sub UserSettingsKeepValuesThroughTheStore()
+        UserSettings.Username = "viewer1"
+        UserSettings.Password = "pa55"
+        UserSettings.ProxyHost = "127.0.0.1"
+        UserSettings.SaveAll()
+        Assert.NotEqual("pa55", CStr(Common.LoadSetting("password")))
+
+        UserSettings.Username = "other"
+        UserSettings.Password = ""
+        UserSettings.ProxyHost = ""
+        UserSettings.LoadAll()
+        Assert.Equal("viewer1", UserSettings.Username)
+        Assert.Equal("pa55", UserSettings.Password)
+        Assert.Equal("127.0.0.1", UserSettings.ProxyHost)
+    End Sub
+
+End Class
