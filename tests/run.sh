@@ -13,10 +13,9 @@ if [ -z "${DISPLAY:-}" ]; then
   sleep 1
 fi
 export MONO_IOMAP=all
-# the tests keep their settings apart from the user's
-export MONO_REGISTRY_PATH=$(mktemp -d)
 out=$(mktemp)
-mono "$runner" tests/QuareTor.Tests/bin/Debug/net48/QuareTor.Tests.dll -noshadow -parallel none 2>&1 | tee "$out"
+# a home of their own keeps the tests' settings (Mono's registry) apart from the user's
+HOME=$(mktemp -d) mono "$runner" tests/QuareTor.Tests/bin/Debug/net48/QuareTor.Tests.dll -noshadow -parallel none 2>&1 | tee "$out"
 [ -n "${xvfb:-}" ] && kill "$xvfb"
 total=$(grep -o 'Total: [0-9]*' "$out" | tail -1 | grep -o '[0-9]*')
 failed=$(grep -o 'Failed: [0-9]*' "$out" | tail -1 | grep -o '[0-9]*')

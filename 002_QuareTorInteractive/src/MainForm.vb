@@ -132,6 +132,10 @@ Partial Public Class MainForm
         BALLOON_NOTIFY_TIME = 5000
 
         notifyIcon.ContextMenuStrip = cxMenuStrip
+        ' The status line shows until the server puts the program into safe mode.
+        AppDisabledLink.Visible = False
+        ' Mono's fonts need more than the designer's 13 pixels for a line; sized to its text it shows.
+        UserStatus.AutoSize = True
     End Sub
 
     Private Sub MainForm_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
