@@ -1331,7 +1331,7 @@ Public Class SendSchedulerStateReply
     End Sub
 
     Public Overrides Function Size() As Long
-        Return Len(_count)
+        Return MyBase.Size() + Len(_count)
     End Function
 
     Public Overrides Sub Read(inStream As Stream)
@@ -1345,6 +1345,7 @@ Public Class SendSchedulerStateReply
     End Sub
 
     Public Overrides Sub Write(outStream As Stream)
+        MyBase.Write(outStream)
         PutU8(outStream, _count)
     End Sub
 

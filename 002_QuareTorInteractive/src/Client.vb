@@ -1017,6 +1017,7 @@ Public Class Client
 
                         ' Save last good task uid
                         UserSettings.LastTaskUid = ReplyMsg.SchedulerTasks.Last().Uid
+                        Common.SaveSetting(UserSettings.MY_LAST_TASK_UID, UserSettings.LastTaskUid)
                     Else
                         Common.Log.Info("There were no tasks on the server")
                     End If

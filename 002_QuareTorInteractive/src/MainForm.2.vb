@@ -382,6 +382,17 @@ Partial Public Class MainForm
         StartInSystrayCheckbox.Checked = UserSettings.StartInSystray
         ChannelLogosCheckbox.Checked = UserSettings.ShowChannelLogos
 
+        ' Testing page ..
+        OverrideServerCheckbox.Checked = SpecialSettings.OverrideServer
+        ServerField.Text = SpecialSettings.Server
+        UseHttpsCheckbox.Checked = SpecialSettings.UseHttps
+        AllCertificatesCheckbox.Checked = SpecialSettings.AcceptCertificates
+        OverrideEpgCheckbox.Checked = SpecialSettings.OverrideEpgUrl
+        EpgUrlField.Text = SpecialSettings.EpgUrl
+        DisableInbandCheckbox.Checked = SpecialSettings.DisableInband
+        TrySyncCheckbox.Checked = SpecialSettings.EnableProcessTasks
+        TryUpdatesCheckbox.Checked = SpecialSettings.EnableUpdates
+
         _ignore_events = False
     End Sub
 

@@ -1021,4 +1021,62 @@ Partial Public Class MainForm
         _ice_client.WakeUp()
     End Sub
 
+    ' TESTING PAGE: each control sets its switch in SpecialSettings at once
+
+    Private Sub OverrideServerCheckbox_CheckedChanged(sender As Object, e As EventArgs) Handles OverrideServerCheckbox.CheckedChanged
+        SpecialSettings.OverrideServer = OverrideServerCheckbox.Checked
+        ServerField.Enabled = OverrideServerCheckbox.Checked
+        UseHttpsCheckbox.Enabled = OverrideServerCheckbox.Checked
+        AllCertificatesCheckbox.Enabled = OverrideServerCheckbox.Checked
+    End Sub
+
+    Private Sub ServerField_TextChanged(sender As Object, e As EventArgs) Handles ServerField.TextChanged
+        SpecialSettings.Server = ServerField.Text
+    End Sub
+
+    Private Sub DevServerButton_Click(sender As Object, e As EventArgs) Handles DevServerButton.Click
+        ServerField.Text = ICE_SERVER_TEST
+    End Sub
+
+    Private Sub ProdServerButton_Click(sender As Object, e As EventArgs) Handles ProdServerButton.Click
+        ServerField.Text = ICE_SERVER_PROD
+    End Sub
+
+    Private Sub OverrideEpgCheckbox_CheckedChanged(sender As Object, e As EventArgs) Handles OverrideEpgCheckbox.CheckedChanged
+        SpecialSettings.OverrideEpgUrl = OverrideEpgCheckbox.Checked
+        EpgUrlField.Enabled = OverrideEpgCheckbox.Checked
+    End Sub
+
+    Private Sub EpgUrlField_TextChanged(sender As Object, e As EventArgs) Handles EpgUrlField.TextChanged
+        SpecialSettings.EpgUrl = EpgUrlField.Text
+    End Sub
+
+    Private Sub DevEpgButton_Click(sender As Object, e As EventArgs) Handles DevEpgButton.Click
+        EpgUrlField.Text = GetEpgUrl_Test()
+    End Sub
+
+    Private Sub ProdEpgButton_Click(sender As Object, e As EventArgs) Handles ProdEpgButton.Click
+        EpgUrlField.Text = GetEpgUrl_Prod()
+    End Sub
+
+    Private Sub UseHttpsCheckbox_CheckedChanged(sender As Object, e As EventArgs) Handles UseHttpsCheckbox.CheckedChanged
+        SpecialSettings.UseHttps = UseHttpsCheckbox.Checked
+    End Sub
+
+    Private Sub AllCertificatesCheckbox_CheckedChanged(sender As Object, e As EventArgs) Handles AllCertificatesCheckbox.CheckedChanged
+        SpecialSettings.AcceptCertificates = AllCertificatesCheckbox.Checked
+    End Sub
+
+    Private Sub DisableInbandCheckbox_CheckedChanged(sender As Object, e As EventArgs) Handles DisableInbandCheckbox.CheckedChanged
+        SpecialSettings.DisableInband = DisableInbandCheckbox.Checked
+    End Sub
+
+    Private Sub TrySyncCheckbox_CheckedChanged(sender As Object, e As EventArgs) Handles TrySyncCheckbox.CheckedChanged
+        SpecialSettings.EnableProcessTasks = TrySyncCheckbox.Checked
+    End Sub
+
+    Private Sub TryUpdatesCheckbox_CheckedChanged(sender As Object, e As EventArgs) Handles TryUpdatesCheckbox.CheckedChanged
+        SpecialSettings.EnableUpdates = TryUpdatesCheckbox.Checked
+    End Sub
+
 End Class

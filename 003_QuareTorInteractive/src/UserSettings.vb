@@ -428,6 +428,7 @@ Public Class UserSettings
         _authorised = Common.SafeLoadSetting(MY_AUTHORISATION, False)
 
         _device_label = Common.SafeLoadSetting(MY_DEVICE_LABEL, "")
+        _last_task_uid = Common.SafeLoadSetting(MY_LAST_TASK_UID, 0UL)
 
         _auto_start = Common.SafeLoadSetting(MY_AUTO_START, UserSettings.DEFAULT_AUTO_START)
         _show_splash = Common.SafeLoadSetting(MY_SHOW_SPLASH, UserSettings.DEFAULT_SHOW_SPLASH)

@@ -35,6 +35,7 @@ Public Module Web
         R.AutomaticDecompression = Net.DecompressionMethods.GZip Or Net.DecompressionMethods.Deflate
         Dim proxy = GetWebProxy()
         R.Proxy = proxy
+        R.ServerCertificateValidationCallback = AddressOf CheckCertificate
         ' This replaces the process-wide default proxy, so later requests that rely on the default
         ' also use the proxy built from the user's settings.
         System.Net.WebRequest.DefaultWebProxy = proxy
@@ -70,6 +71,7 @@ Public Module Web
         R.AutomaticDecompression = Net.DecompressionMethods.GZip Or Net.DecompressionMethods.Deflate
         Dim proxy = GetWebProxy()
         R.Proxy = proxy
+        R.ServerCertificateValidationCallback = AddressOf CheckCertificate
         System.Net.WebRequest.DefaultWebProxy = proxy
         Try
             Using S As IO.FileStream = IO.File.OpenRead(filename)
@@ -112,6 +114,7 @@ Public Module Web
         R.AutomaticDecompression = Net.DecompressionMethods.GZip Or Net.DecompressionMethods.Deflate
         Dim proxy = GetWebProxy()
         R.Proxy = proxy
+        R.ServerCertificateValidationCallback = AddressOf CheckCertificate
         System.Net.WebRequest.DefaultWebProxy = proxy
         Try
             Using S As IO.Stream = R.GetRequestStream()
@@ -146,6 +149,7 @@ Public Module Web
         R.AutomaticDecompression = Net.DecompressionMethods.GZip Or Net.DecompressionMethods.Deflate
         Dim proxy = GetWebProxy()
         R.Proxy = proxy
+        R.ServerCertificateValidationCallback = AddressOf CheckCertificate
         System.Net.WebRequest.DefaultWebProxy = proxy
         Q.Write(R.GetRequestStream())
 
@@ -169,6 +173,11 @@ Public Module Web
         ' This is reached only when no matching, error-free binary answer came back.
         A.MessageWaitMinutes = 15
         Return False
+    End Function
+
+    ' With AcceptCertificates (Testing tab) any server certificate is accepted.
+    Private Function CheckCertificate(sender As Object, certificate As X509Certificate, chain As X509Chain, errors As SslPolicyErrors) As Boolean
+        Return SpecialSettings.AcceptCertificates OrElse errors = SslPolicyErrors.None
     End Function
 
     Public Function GetWebProxy() As IWebProxy
