@@ -11,6 +11,11 @@ exe=002_QuareTorInteractive/src/bin/Debug/net48/QuareTorInteractive.exe
 mkdir -p "/usr/share/QuareTor/QuareTor Interactive/1.0"
 grep -q "sync.tvlistings.example" /etc/hosts || echo "127.0.0.1 sync.tvlistings.example" >> /etc/hosts
 
+# the QuareTor server stand-in on 127.0.0.1:8080 (data in ~/.local/share/QuareTorServer), unless running
+server=stubs/QuareTorServer/bin/Debug/net48/QuareTorServer.exe
+[ -f "$server" ] || dotnet build QuareTor.slnx -nologo -v q || exit 1
+(exec 3<>/dev/tcp/127.0.0.1/8080) 2>/dev/null || { setsid mono "$server" </dev/null >/dev/null 2>&1 & sleep 1; }
+
 export MONO_IOMAP=all
 if [ -z "${DISPLAY:-}" ]; then
   Xvfb :99 -screen 0 1280x1024x24 >/dev/null 2>&1 &
