@@ -13,6 +13,10 @@ if [ -z "${DISPLAY:-}" ]; then
   sleep 1
 fi
 export MONO_IOMAP=all
+# as start.sh: Windows 7's version report (uname says 6.1) and Media Center's windir
+so=stubs/WindowsVersion/bin/uname61.so
+[ -f "$so" ] || { mkdir -p "${so%/*}" && gcc -shared -fPIC -o "$so" stubs/WindowsVersion/uname61.c -ldl; } || exit 1
+export LD_PRELOAD="$PWD/$so" windir="$PWD/stubs/loadmxf/bin/windir"
 out=$(mktemp)
 # a home of their own keeps the tests' settings (Mono's registry) apart from the user's
 HOME=$(mktemp -d) mono "$runner" tests/QuareTor.Tests/bin/Debug/net48/QuareTor.Tests.dll -noshadow -parallel none 2>&1 | tee "$out"

@@ -120,6 +120,8 @@ Public Module Web
             Using S As IO.Stream = R.GetRequestStream()
                 If S.CanWrite Then S.Write(bits, 0, bits.Length)
             End Using
+            R.GetResponse().Close()
+            Return True
         Catch ex As Exception
             Log.Exception(ex)
         End Try

@@ -333,7 +333,7 @@ Public Class MediaCenter_Win7
                 Return lcnMatch
             End If
 
-            Dim defaultChannels As Channels = defaultLineup.UncachedChannels
+            Dim defaultChannels As Microsoft.MediaCenter.Guide.Channels = defaultLineup.UncachedChannels
             If defaultChannels Is Nothing OrElse defaultChannels.Count = 0 Then
                 Common.Log.Warn("failed to access uncached channels in default lineup")
                 Return lcnMatch
@@ -431,7 +431,7 @@ Public Class MediaCenter_Win7
         End Try
 
         Dim configured As Boolean
-        configured = CBool(IIf((config Is Nothing), False, Settings.IsTVConfigured))
+        configured = CBool(If((config Is Nothing), False, Settings.IsTVConfigured))
         If configured = False Then
             Common.Log.Info("media center not yet configured")
             Return False
@@ -605,8 +605,8 @@ Public Class MediaCenter_Win7
     ''' returns Nothing.
     ''' </summary>
     Private Function FindScheduleEntry(ByVal task As SchedulerTask) As ScheduleEntry
-        If task.TaskType <> SchedulerTaskType.Timer Then Return Nothing
-        If task.TaskAction <> SchedulerTaskAction.Record Then Return Nothing
+        If task.TaskType <> SchedulerTask.SchedulerTaskType.TT_TIMER Then Return Nothing
+        If task.TaskAction <> SchedulerTask.SchedulerTaskAction.TA_RECORD Then Return Nothing
         Dim action As SchedulerTaskRecordActionData = TryCast(task.ActionData, SchedulerTaskRecordActionData)
         If action Is Nothing Then Return Nothing
         Dim data As SchedulerTimerTaskData = TryCast(task.TaskData, SchedulerTimerTaskData)
@@ -759,7 +759,7 @@ Public Class MediaCenter_Win7
                 Return Nothing
             End If
 
-            Dim defaultChannels As Channels = defaultLineup.UncachedChannels
+            Dim defaultChannels As Microsoft.MediaCenter.Guide.Channels = defaultLineup.UncachedChannels
             If defaultChannels Is Nothing OrElse defaultChannels.Count = 0 Then
                 Common.Log.Warn("failed to access uncached channels in default lineup")
                 Return Nothing
@@ -850,10 +850,10 @@ Public Class MediaCenter_Win7
             data.duration.Second = d.Seconds
 
             Dim task As New SchedulerTask
-            task.TaskType = SchedulerTaskType.Timer
-            task.TaskState = SchedulerTaskData.QuareTorTaskState.StateScheduled
+            task.TaskType = SchedulerTask.SchedulerTaskType.TT_TIMER
+            task.TaskState = SchedulerTask.SchedulerTaskState.TS_PENDING
             task.TaskData = data
-            task.TaskAction = SchedulerTaskAction.Record
+            task.TaskAction = SchedulerTask.SchedulerTaskAction.TA_RECORD
             task.ActionData = New SchedulerTaskRecordActionData()
 
             Common.Log.Info("Scheduling locally: {0}", ScheduleEntryDescription(se))
@@ -1063,12 +1063,12 @@ Public Class MediaCenter_Win7
             Return
         End If
 
-        If task.TaskType <> SchedulerTaskType.Timer Then
+        If task.TaskType <> SchedulerTask.SchedulerTaskType.TT_TIMER Then
             Common.Log.Warn("Only timer tasks are supported in this version")
             Return
         End If
 
-        If task.TaskAction <> SchedulerTaskAction.Record Then
+        If task.TaskAction <> SchedulerTask.SchedulerTaskAction.TA_RECORD Then
             Common.Log.Error("Task action was not RECORD!")
             Return
         End If
@@ -1159,7 +1159,7 @@ Public Class MediaCenter_Win7
             Exit Sub
         End If
 
-        If task.TaskType <> SchedulerTaskType.Timer Then
+        If task.TaskType <> SchedulerTask.SchedulerTaskType.TT_TIMER Then
             RaiseTaskNotCancelled(task, "Only timer tasks are supported in this version")
             Exit Sub
         End If
@@ -1238,12 +1238,12 @@ Public Class MediaCenter_Win7
             ' A failed download returns before any import, so an older epg.mxf left on disk is
             ' not loaded.
             success = Web.HttpGet(Common.GetEpgUrl(), AddressOf GetEpgReply)
-            If success = False Then Return MediaCenter.EpgLoadStatus.FAIL
+            If success = False Then Return MediaCenter.EpgLoadStatus.LoadDownloadFailed
 
             Dim status As QuareTor.Interactive.MediaCenter_Win7.ImportGuideResult = ImportGuideData(filePath)
             Select Case status
                 Case ImportGuideResult.FAIL
-                    Return MediaCenter.EpgLoadStatus.FAIL
+                    Return MediaCenter.EpgLoadStatus.LoadDownloadFailed
 
                 ' The import clears automatic channel mapping, so channels must be remapped
                 ' before inband guide data is disabled. TriggerReindex and logo caching run
@@ -1257,18 +1257,18 @@ Public Class MediaCenter_Win7
                     If UserSettings.ShowChannelLogos = True Then
                         CacheServiceLogos()
                     End If
-                    Return MediaCenter.EpgLoadStatus.SUCCESS
+                    Return MediaCenter.EpgLoadStatus.LoadSuccess
 
                 ' With nothing imported, the mappings and inband settings are still reapplied,
                 ' but no reindex or logo caching is done.
                 Case ImportGuideResult.NOT_REQUIRED
                     AutoMapChannelsByLcn()
                     DisableInBandGuide()
-                    Return MediaCenter.EpgLoadStatus.NOT_REQUIRED
+                    Return MediaCenter.EpgLoadStatus.LoadNotRequired
 
             End Select
 
-            Return MediaCenter.EpgLoadStatus.SUCCESS
+            Return MediaCenter.EpgLoadStatus.LoadSuccess
 
         Finally
             Monitor.Exit(samplePeriod)
@@ -1323,6 +1323,7 @@ Public Class MediaCenter_Win7
                 While prog.StandardError.EndOfStream = False
                     Common.Log.Error(prog.StandardError.ReadLine())
                 End While
+                prog.WaitForExit()
 
                 Dim installed As Boolean = False
                 ' Only exit code 0 counts as success.
@@ -1525,7 +1526,7 @@ Public Class MediaCenter_Win7
         If String.IsNullOrEmpty(username) Then Return String.Empty
 
         Dim lineup As Lineup = GetScannedLineup()
-        Dim channels As Channels = lineup.UncachedChannels
+        Dim channels As Microsoft.MediaCenter.Guide.Channels = lineup.UncachedChannels
         If channels Is Nothing OrElse channels.Count = 0 Then
             Return String.Empty
         End If
@@ -1726,7 +1727,7 @@ Public Class MediaCenter_Win7
     ''' <summary>
     ''' Returns the service of the first Inband-type channel, or Nothing when there is none.
     ''' </summary>
-    Private Function FindBestInbandService(ByVal channels As Channels) As Service
+    Private Function FindBestInbandService(ByVal channels As Microsoft.MediaCenter.Guide.Channels) As Service
 
         If channels Is Nothing OrElse channels.Count() = 0 Then Return Nothing
 
@@ -1740,7 +1741,7 @@ Public Class MediaCenter_Win7
         Return Nothing
     End Function
 
-    Private Sub ApplyInbandShowTimes(ByRef entry As ScheduleEntry, ByRef channels As Channels)
+    Private Sub ApplyInbandShowTimes(ByRef entry As ScheduleEntry, ByRef channels As Microsoft.MediaCenter.Guide.Channels)
         Dim s As Service = FindBestInbandService(channels)
         If s Is Nothing Then Return
 
@@ -2059,9 +2060,9 @@ Public Class MediaCenter_Win7
         'upload new channel/tuning_plan changes to the QuareTor server
         If UserSettings.ScannedChannelsPosted = False Then
             Try
-                Web.HttpPostString(Common.GetDvbUrl(), WriteScannedChannels(UserSettings.Username), "application/xml")
-                ' The flag is set only after the post returns without an exception, so a
-                ' failed upload is retried on a later Update.
+                If Not Web.HttpPostString(Common.GetDvbUrl(), WriteScannedChannels(UserSettings.Username), "application/xml") Then Return
+                ' The flag is set only after the post succeeds, so a failed upload is retried
+                ' on a later Update.
                 UserSettings.ScannedChannelsPosted = True
                 UserSettings.SaveAll()
             Catch ex As Exception
