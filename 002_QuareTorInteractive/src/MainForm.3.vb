@@ -434,6 +434,7 @@ Partial Public Class MainForm
         UserSettings.ProxyPort = ProxyPortField.Text
         UserSettings.ProxyUser = ProxyUserField.Text
         UserSettings.ProxyPass = ProxyPassField.Text
+        UserSettings.ProxyDomain = ProxyDomainField.Text
 
         ' GUI
         UserSettings.ShowSplash = ShowSplashCheckbox.Checked

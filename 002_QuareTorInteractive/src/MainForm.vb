@@ -139,6 +139,9 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub MainForm_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
+        ' Mono raises Load again each time the window handle is remade (ShowInTaskbar does that);
+        ' this set-up runs once, as on Windows.
+        RemoveHandler MyBase.Load, AddressOf MainForm_Load
         InitialiseExceptionHandlers()
         InitialiseLogging()
         UpdateForm_All(True)

@@ -22,12 +22,14 @@ Friend NotInheritable Class NativeMethods
 
     ''' <summary>
     ''' Posts a Windows message; False when it could not be posted, as where there is no user32
-    ''' (Mono on Linux).
+    ''' (Mono on Linux, which maps user32 to a library without PostMessageW).
     ''' </summary>
     Friend Shared Function PostMessage(ByVal hWnd As IntPtr, ByVal msg As UInteger, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As Boolean
         Try
             Return PostMessageW(hWnd, msg, wParam, lParam)
         Catch ex As DllNotFoundException
+            Return False
+        Catch ex As EntryPointNotFoundException
             Return False
         End Try
     End Function

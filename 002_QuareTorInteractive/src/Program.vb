@@ -36,7 +36,7 @@ Public Class Program
     Private _ice_thread As Thread = Nothing
 
     ' Runs before the main form is made: the data folder must be writable, the saved timers are
-    ' loaded and the client loop starts on its own background thread.
+    ' loaded and the client is made with its own background thread (started with the form).
     Private Sub Program_Startup(ByVal sender As Object, ByVal e As StartupEventArgs)
         While Not Common.CheckUserAccess()
             Using dialog As New PermissionsDialog()
@@ -52,7 +52,6 @@ Public Class Program
         _ice_client = New Client()
         _ice_thread = New Thread(AddressOf _ice_client.Run)
         _ice_thread.IsBackground = True
-        _ice_thread.Start()
     End Sub
 
     Private Sub Handle_NetworkAvailabilityChanged(sender As Object, e As Devices.NetworkAvailableEventArgs) Handles Me.NetworkAvailabilityChanged
@@ -115,6 +114,9 @@ Public Class Program
         End If
         If _ice_client IsNot Nothing Then
             form.IceClient = _ice_client
+            ' Its loop starts once the form listens to it, after the start-in-tray check above has
+            ' read who was authorised (the loop's first login clears that).
+            _ice_thread.Start()
         End If
     End Sub
 
