@@ -19,6 +19,7 @@ Partial Public Class StandInServer
         Public Body As Byte()
         ''' <summary>True when the request came in proxy form, so the proxy login applies.</summary>
         Public ViaProxy As Boolean
+        Public Secure As Boolean
     End Class
 
     Public Class Response
@@ -102,6 +103,7 @@ Partial Public Class StandInServer
                     req = ReadRequest(s)
                     If req Is Nothing Then Return
                 End If
+                req.Secure = TypeOf s Is SslStream
                 WriteResponse(s, Handle(req))
             End Using
         Catch ex As Exception
@@ -127,7 +129,7 @@ Partial Public Class StandInServer
         Catch ex As Exception
             res = Text(500, "Internal Server Error", ex.Message)
         End Try
-        Log(String.Format("{0} {1} -> {2}", req.Method, req.Target, res.Status))
+        Log(String.Format("{0} {1}{2} -> {3}", req.Method, If(req.Secure, "(TLS) ", ""), req.Target, res.Status))
         Return res
     End Function
 
