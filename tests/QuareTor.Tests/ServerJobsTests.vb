@@ -8,14 +8,13 @@ Imports QuareTorServer
 ''' program's proxy setting. The client loop's steps are called as the loop calls them.
 ''' </summary>
 Friend Class StandIn
-    Implements IDisposable, ILogViewer
+    Implements IDisposable
 
     Public ReadOnly Data As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
     Public ReadOnly Server As New StandInServer(Data, 0)
     Public ReadOnly Client As Client
     Public ReadOnly Form As New MainForm()
     Public ReadOnly Statuses As New List(Of String)
-    Public ReadOnly LogLines As New List(Of String)
 
     Public Sub New(Optional user As String = "viewer1")
         Server.Start()
@@ -32,7 +31,6 @@ Friend Class StandIn
         IceCache.Devices.CurrentDevice = Nothing
         Client = New Client()
         Form.IceClient = Client
-        Common.Log.SetLogViewer(Me, True)
         Dim label As Label = Ctl(Of Label)(Form, "UserStatus")
         AddHandler label.TextChanged, Sub() Statuses.Add(label.Text)
     End Sub
@@ -83,17 +81,9 @@ Friend Class StandIn
         End Try
     End Sub
 
-    Public Sub Append(logTime As Date, level As Logger.LogLevels, text As String) Implements ILogViewer.Append
-        LogLines.Add(text)
-    End Sub
-
-    Public Function LogLevels() As Integer Implements ILogViewer.LogLevels
-        Return Logger.LogLevels.All
-    End Function
-
     Public Sub Dispose() Implements IDisposable.Dispose
         Common.Log.SetLogViewer(Nothing, False)
-        Ctl(Of NotifyIcon)(Form, "notifyIcon").Dispose()
+        Ctl(Of NotifyIcon)(Form, "notifyIcon")?.Dispose()
         Form.Dispose()
         Server.Stop()
         UserSettings.ProxyType = UserSettings.PROXY_TYPE_NONE
@@ -206,14 +196,32 @@ Public Class ServerJobsTests
             Assert.Equal("An update is available", s.Status.Text)
             Assert.Equal("Install update", StandIn.Ctl(Of LinkLabel)(s.Form, "CheckVersionLink").Text)
 
+            ' Mono's shell start of an address runs the file of that name under the current
+            ' folder: a script there records the address it is handed
+            Dim started As String = Path.Combine(s.Data, "started")
+            Dim opener As String = Path.Combine(s.Data, "http:/epg-server.tvguide.example/cgi-bin/downloads.cgi?op=get_file&number=" & Common.GetAppId())
+            Directory.CreateDirectory(Path.GetDirectoryName(opener))
+            File.WriteAllText(opener, "#!/bin/sh" & vbLf & "echo ""$0"" > '" & started & "'" & vbLf)
+            Process.Start("chmod", "+x """ & opener & """").WaitForExit()
+            Dim saved As String = Environment.CurrentDirectory
+            Environment.CurrentDirectory = s.Data
             Dim prompt As String = Nothing
-            StandIn.WithDialogs(Sub() StandIn.Invoke(s.Form, "CheckVersionLink_LinkClicked"),
-                                Sub(f, message)
-                                    prompt = message
-                                    f.DialogResult = DialogResult.Yes
-                                End Sub)
+            Try
+                StandIn.WithDialogs(Sub() StandIn.Invoke(s.Form, "CheckVersionLink_LinkClicked"),
+                                    Sub(f, message)
+                                        prompt = message
+                                        f.DialogResult = DialogResult.Yes
+                                    End Sub)
+            Finally
+                Environment.CurrentDirectory = saved
+            End Try
             Assert.Contains("Would you like to download it now?", prompt)
-            Assert.Contains("Executing http://epg-server.tvguide.example/cgi-bin/downloads.cgi?op=get_file&number=" & Common.GetAppId(), s.LogLines)
+            For i As Integer = 1 To 50
+                If File.Exists(started) Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+            Assert.Equal(Path.Combine(s.Data, "http://epg-server.tvguide.example/cgi-bin/downloads.cgi?op=get_file&number=" & Common.GetAppId()), File.ReadAllText(started).Trim())
+            Assert.True(CBool(s.Form.GetType().GetField("_terminating", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(s.Form)))
 
             File.WriteAllText(Path.Combine(s.Data, "versions.txt"), "*|1.0.0.0")
             TimeTable.SetTimeout("next_software_update", 0, True)
