@@ -218,7 +218,7 @@ Public Class MediaCenterTests
     End Sub
 
     <Fact>
-    Public Sub UpdateClearsInbandScansAdoptsOtherBookingsAndPurgesVanishedOnes()
+    Public Sub UpdateClearsInbandScansAdoptsAndPurgesBookingsAndPostsScannedChannelsOnce()
         Dim mc As MediaCenter_Win7 = MediaCenterWithGuide()
         IceCache.Devices.Clear()
         IceCache.Devices.AddUnique(New Device() With {.Id = 1, .Label = "Lounge PC"})
@@ -227,8 +227,26 @@ Public Class MediaCenterTests
         EditStore(Sub(root) root.Add(<Booking id="900" uid="!Guide!900" state="WaitingForParentSeriesResolution" originator="Media Center Guide"
                                          ChannelID="2" start=<%= _upcoming.ToString("s") & "Z" %> end=<%= _upcoming.AddMinutes(90).ToString("s") & "Z" %>/>))
         TimeTable.SetTimeout("next_disable_inband", 0, True)
-        UserSettings.ScannedChannelsPosted = True
-        mc.Update()
+        Dim received As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+        Dim dvb As New QuareTorServer.StandInServer(received, 0)
+        dvb.Start()
+        UserSettings.ProxyType = UserSettings.PROXY_TYPE_MANUAL
+        UserSettings.ProxyHost = "127.0.0.1"
+        UserSettings.ProxyPort = CStr(dvb.Port)
+        UserSettings.Username = "viewer1"
+        UserSettings.Password = "tv2026"
+        SpecialSettings.AcceptCertificates = True
+        UserSettings.ScannedChannelsPosted = False
+        Try
+            mc.Update()
+            mc.Update()
+        Finally
+            dvb.Stop()
+            SpecialSettings.AcceptCertificates = False
+            UserSettings.ProxyType = ""
+        End Try
+        Dim posted As String() = Directory.GetFiles(received, "scanned_channels_*", SearchOption.AllDirectories)
+        Assert.Equal(4, XElement.Load(Assert.Single(posted)).<channel>.Count())
 
         Dim scan As XElement = Store().<ScanConfig>.Single()
         Assert.Equal({"None", "None", "None", "None"}, {scan.@locator, scan.@parasitic, scan.@periodic, scan.@userRun})
