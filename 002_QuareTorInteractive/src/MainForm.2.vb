@@ -121,13 +121,13 @@ Partial Public Class MainForm
 
     ' Click on headingPicture link
     Private Sub headingPicture_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles headingPicture.Click
-        System.Diagnostics.Process.Start(Common.GetHomePage() + "/interactive")
+        Spawn(Common.GetHomePage() + "/interactive")
         Common.Log.Debug("User clicks interactive link")
     End Sub
 
     ' Click on logoPicture link
     Private Sub logoPicture_Click(sender As Object, e As EventArgs) Handles logoPicture.Click
-        System.Diagnostics.Process.Start(Common.GetHomePage())
+        Spawn(Common.GetHomePage())
         Common.Log.Debug("User clicks home page link")
     End Sub
 
@@ -197,14 +197,14 @@ Partial Public Class MainForm
 
     ' Account set up page
     Private Sub AccountSetupLink_LinkClicked(ByVal sender As Object, ByVal e As LinkLabelLinkClickedEventArgs) Handles AccountSetupLink.LinkClicked
-        System.Diagnostics.Process.Start(Common.GetHomePage + "/cgi-bin/webmembers.cgi?op=editSubscription")
+        Spawn(Common.GetHomePage + "/cgi-bin/webmembers.cgi?op=editSubscription")
         Common.Log.Debug("User clicks account setup page")
 
     End Sub
 
     ' Interactive page
     Private Sub InteractiveHomeLink_LinkClicked(ByVal sender As Object, ByVal e As LinkLabelLinkClickedEventArgs) Handles InteractiveHomeLink.LinkClicked
-        System.Diagnostics.Process.Start(Common.GetHomePage + "/interactive")
+        Spawn(Common.GetHomePage + "/interactive")
         Common.Log.Debug("User clicks interactive link")
     End Sub
 

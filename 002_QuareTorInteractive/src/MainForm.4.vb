@@ -26,6 +26,8 @@ Partial Public Class MainForm
 
 #Region "Web Navigation"
 
+    ' The web links and pictures start their address here too: it is logged, and a failure to start
+    ' it is logged rather than thrown from the click (under Mono that leaves the mouse captured).
     Private Function Spawn(ByVal url As String) As Boolean
         Log.Debug("Executing {0}", url)
         Dim p As Process = Nothing
