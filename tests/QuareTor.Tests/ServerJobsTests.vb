@@ -183,6 +183,11 @@ Public Class ServerJobsTests
             TimeTable.ResetSync()
             s.Client.ServerSync()
             Assert.Equal(asked, s.Received("server.log"))
+
+            ' the last task uid outlives a restart
+            UserSettings.LastTaskUid = 0
+            UserSettings.LoadAll()
+            Assert.Equal(5001UL, UserSettings.LastTaskUid)
         End Using
     End Sub
 
