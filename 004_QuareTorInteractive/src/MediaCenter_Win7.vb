@@ -211,6 +211,10 @@ Public Class MediaCenter_Win7
     ''' </summary>
     Private Const QUARETOR_LINEUP As String = "!Lineup!QuareTor"
     Private Const MAX_REINDEX_WAIT_RETRIES As Integer = 5
+    ''' <summary>
+    ''' Minutes until the next reindex after one has run: a day, as the update check waits.
+    ''' </summary>
+    Private Const REINDEX_INTERVAL As Integer = 1440
 #End Region
 
 #Region "Private Variables"
@@ -2048,6 +2052,12 @@ Public Class MediaCenter_Win7
             ' retried on the next Update.
             DisableInBandGuide()
             TimeTable.SetTimeout("next_disable_inband", INBAND_CHECK_INTERVAL, True)
+        End If
+
+        'reindex - when asked by the Tools tab links, or once a day..
+        If TimeTable.Expired("next_reindex") Then
+            TriggerReindex()
+            TimeTable.SetTimeout("next_reindex", REINDEX_INTERVAL, True)
         End If
 
         'process any new items from the MCEScheduler

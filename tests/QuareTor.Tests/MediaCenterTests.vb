@@ -217,6 +217,20 @@ Public Class MediaCenterTests
         End SyncLock
     End Sub
 
+    ' The Tools tab links expire next_reindex; the next Update tells the indexer, the one after it does not.
+    <Fact>
+    Public Sub UpdateReindexesOnceAfterAToolsLinkSetsTheTimer()
+        Dim mc As New MediaCenter_Win7()
+        Assert.True(mc.IsConfigured())
+        UserSettings.ScannedChannelsPosted = True
+        TimeTable.SetTimeout("next_reindex", 0, True)
+        mc.Update()
+        Assert.NotNull(Store().@indexerNotified)
+        EditStore(Sub(root) root.@indexerNotified = Nothing)
+        mc.Update()
+        Assert.Null(Store().@indexerNotified)
+    End Sub
+
     <Fact>
     Public Sub UpdateClearsInbandScansAdoptsAndPurgesBookingsAndPostsScannedChannelsOnce()
         Dim mc As MediaCenter_Win7 = MediaCenterWithGuide()
