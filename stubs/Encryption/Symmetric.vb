@@ -20,13 +20,10 @@ Public Class Data
         _bytes = bytes
     End Sub
 
-    Public Property Bytes As Byte()
+    Public ReadOnly Property Bytes As Byte()
         Get
             Return _bytes
         End Get
-        Set(ByVal value As Byte())
-            _bytes = value
-        End Set
     End Property
 
     Public Property Base64 As String

@@ -17,7 +17,6 @@ Namespace Microsoft.MediaCenter.Guide
 
     Public Enum ChannelVisibility
         Available
-        Hidden
     End Enum
 
     Public Enum UserBlockedState
@@ -320,11 +319,9 @@ Namespace Microsoft.MediaCenter.Guide
 
     Public Class ChannelNumber
         Public ReadOnly Property Number As Integer
-        Public ReadOnly Property SubNumber As Integer
 
-        Friend Sub New(ByVal number As Integer, ByVal subNumber As Integer)
+        Friend Sub New(ByVal number As Integer)
             Me.Number = number
-            Me.SubNumber = subNumber
         End Sub
     End Class
 
@@ -349,7 +346,7 @@ Namespace Microsoft.MediaCenter.Guide
 
         Public ReadOnly Property ChannelNumber As ChannelNumber
             Get
-                Return New ChannelNumber(Number, SubNumber)
+                Return New ChannelNumber(Number)
             End Get
         End Property
 

@@ -108,7 +108,6 @@ Namespace Microsoft.MediaCenter.Store
                 Case "ScheduleEntry" : Return New Guide.ScheduleEntry(Me, e)
                 Case "Channel" : Return If(e.@merged = "true", New Guide.MergedChannel(Me, e), New Guide.Channel(Me, e))
                 Case "Lineup" : Return If(e.@merged = "true", New Guide.MergedLineup(Me, e), New Guide.Lineup(Me, e))
-                Case "Dvb" : Return New Guide.DvbTuningInfo(Me, e)
             End Select
             Return Nothing
         End Function

@@ -13,7 +13,7 @@ Imports System.Threading
 Partial Public Class StandInServer
 
     Public Class Request
-        Public Method, Target, Host, Path As String
+        Public Method, Target, Path As String
         Public Query As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Public Headers As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Public Body As Byte()
@@ -161,10 +161,7 @@ Partial Public Class StandInServer
         If req.Target.StartsWith("http://", StringComparison.OrdinalIgnoreCase) OrElse req.Target.StartsWith("https://", StringComparison.OrdinalIgnoreCase) Then
             Dim uri As New Uri(req.Target)
             req.ViaProxy = True
-            req.Host = uri.Authority
             pathAndQuery = uri.PathAndQuery
-        ElseIf req.Headers.ContainsKey("Host") Then
-            req.Host = req.Headers("Host")
         End If
         Dim q As Integer = pathAndQuery.IndexOf("?"c)
         req.Path = If(q < 0, pathAndQuery, pathAndQuery.Substring(0, q))
