@@ -24,29 +24,30 @@ Public Class FilerJob : Inherits Message
     Private Shared _uid_seq As UInt16 = 1
     ''' <summary>
     ''' Builds the uid from the local date and time, with the shared sequence counter added last, so
-    ''' two calls within the same second still return different values.
+    ''' two calls within the same second still return different values. Each shift makes room for
+    ''' the whole field added next.
     ''' </summary>
     Public Shared Function NextUid() As UInt64
         Dim uid As UInt64 = 0
         Dim t As Date = Now
 
         uid += &H4AUL
-        uid <<= 2
+        uid <<= 12
         uid += CUShort(t.Year)
-        uid <<= 1
+        uid <<= 4
         uid += CByte(t.Month)
-        uid <<= 1
+        uid <<= 5
         uid += CByte(t.Day)
-        uid <<= 1
+        uid <<= 5
         uid += CByte(t.Hour)
-        uid <<= 1
+        uid <<= 6
         uid += CByte(t.Minute)
-        uid <<= 1
+        uid <<= 6
         uid += CByte(t.Second)
-        uid <<= 2
+        uid <<= 16
         uid += _uid_seq
-        ' The counter is shared by every job in the process and starts at 1.
-        _uid_seq += 1US
+        ' The counter is shared by every job in the process, starts at 1 and wraps back to 1.
+        _uid_seq = If(_uid_seq = UInt16.MaxValue, 1US, _uid_seq + 1US)
         Return uid
     End Function
 
@@ -79,12 +80,12 @@ Public Class FilerJob : Inherits Message
     ' Message size
     '
     Public Overrides Function Size() As Long
-        ' Size and Write both skip the whole job while args are Nothing, so they agree on zero
-        ' bytes. Otherwise the header is 8 + 1 + 1 = 10 bytes plus the args.
+        ' The header is 8 + 1 + 1 = 10 bytes, as the reader expects for every job, plus the args
+        ' when there are any.
+        Size += Len(_job_uid)
+        Size += Len(_job_state)
+        Size += Len(_filer_op)
         If Not _filer_args Is Nothing Then
-            Size += Len(_job_uid)
-            Size += Len(_job_state)
-            Size += Len(_filer_op)
             Size += FilerArgs.Size()
         End If
         Return Size
@@ -94,10 +95,10 @@ Public Class FilerJob : Inherits Message
     ' Write / serialize to output stream
     '
     Public Overrides Sub Write(ByVal outStream As Stream)
+        PutU64(outStream, _job_uid)
+        PutU8(outStream, _job_state)
+        PutU8(outStream, _filer_op)
         If Not _filer_args Is Nothing Then
-            PutU64(outStream, _job_uid)
-            PutU8(outStream, _job_state)
-            PutU8(outStream, _filer_op)
             _filer_args.Write(outStream)
         End If
     End Sub

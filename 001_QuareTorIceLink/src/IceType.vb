@@ -8,9 +8,10 @@ Public Class IceTime
 
     '---- constructors ----
     Public Sub New()
-        _hours = DateAndTime.Now.Hour
-        _minutes = DateAndTime.Now.Minute
-        _seconds = DateAndTime.Now.Second
+        Dim t As Date = DateAndTime.Now
+        _hours = t.Hour
+        _minutes = t.Minute
+        _seconds = t.Second
     End Sub
 
     Public Sub New(ByVal inStream As IO.Stream)
@@ -118,7 +119,8 @@ Public Class IceDate
 
     '---- constructors ----
     Public Sub New()
-        setFromYMD(DateAndTime.Now.Year, DateAndTime.Now.Month, DateAndTime.Now.Day)
+        Dim t As Date = DateAndTime.Now
+        setFromYMD(t.Year, t.Month, t.Day)
     End Sub
 
     Public Sub New(ByVal inStream As IO.Stream)
@@ -272,6 +274,7 @@ Public Class IceDateTime
     Public Sub New()
         _date = New IceDate()
         _time = New IceTime()
+        FromDateTime(DateTime.UtcNow)
     End Sub
 
     Public Sub New(ByVal inStream As IO.Stream)
@@ -312,8 +315,9 @@ Public Class IceDateTime
 
     '---- member access ----
     Public Sub FromDateTime(ByVal dt As DateTime)
-        ' Fractions of a second are dropped and no time zone conversion is made; the time setters
-        ' clamp as above.
+        ' Fractions of a second are dropped and a local time is converted to UTC, as ToDateTime
+        ' reads it; the time setters clamp as above.
+        If dt.Kind = DateTimeKind.Local Then dt = dt.ToUniversalTime()
         _date.setFromYMD(dt.Year, dt.Month, dt.Day)
         _time.Hour = dt.Hour
         _time.Minute = dt.Minute
@@ -323,7 +327,7 @@ Public Class IceDateTime
     Public ReadOnly Property ToDateTime As DateTime
         Get
             Dim dv As DateTime = _date.toDate()
-            ' Always marked UTC, whatever Kind was passed to FromDateTime.
+            ' Always marked UTC, as FromDateTime stores it.
             Dim dt As New DateTime(dv.Year, dv.Month, dv.Day, _time.Hour, _time.Minute, _time.Second, DateTimeKind.Utc)
             Return dt
         End Get
@@ -724,7 +728,9 @@ Public Class JobStatus
 
     '---- IO functions ----
     Public Overrides Function Size() As Long
-        ' The 4 is the string length prefix; SafeLength counts a Nothing message as 0.
+        ' The 4 is the string length prefix; SafeLength counts a Nothing message as 0. Without a
+        ' job nothing is written, so the size is 0.
+        If _job Is Nothing Then Return 0
         Return 4 + SafeLength(_message) + _job.Size()
     End Function
 
@@ -740,7 +746,7 @@ Public Class JobStatus
 
     Public Overrides Sub Read(ByVal inStream As System.IO.Stream)
         _message = GetString(inStream)
-        _job.Read(inStream)
+        _job = New FilerJob(inStream)
     End Sub
 
     Public Overrides Sub Dump(ByVal log As Logging.Logger)

@@ -648,10 +648,15 @@ Public Class SchedulerTask
         TT_KEYWORD = &H2
     End Enum
 
+    Private Shared _last_uid As ULong
+
     Public Shared Function NextUid() As ULong
-        ' A Uid is the local clock's tick count at creation. GetKey and Post match tasks by
-        ' Uid, so two tasks created within the same tick would be treated as one.
-        Return Now.Ticks
+        ' A Uid is the local clock's tick count at creation, or one more than the last Uid when
+        ' the clock has not moved on, since GetKey and Post match tasks by Uid.
+        SyncLock GetType(SchedulerTask)
+            _last_uid = Math.Max(_last_uid + 1UL, CULng(Now.Ticks))
+            Return _last_uid
+        End SyncLock
     End Function
 
     ''' <summary>
@@ -1037,7 +1042,7 @@ Public Class SendFilerStateReply
     End Sub
 
     Public Overrides Function Size() As Long
-        Return Len(_count)
+        Return MyBase.Size() + Len(_count)
     End Function
 
     Public Overrides Sub Read(inStream As Stream)
@@ -1051,6 +1056,7 @@ Public Class SendFilerStateReply
     End Sub
 
     Public Overrides Sub Write(outStream As Stream)
+        MyBase.Write(outStream)
         PutU8(outStream, _count)
     End Sub
 
@@ -1070,7 +1076,7 @@ Public Class SendFilerStateReply
             Return _count
         End Get
         Set(value As Integer)
-            _count = CType(Math.Max(CInt(_count), 255), Byte)
+            _count = CType(Math.Min(value, 255), Byte)
         End Set
     End Property
 
@@ -1170,7 +1176,7 @@ Public Class SendFilerStateRequest
         _statii.Add(jobStatus)
         ' _count is kept equal to the list length, so the prefix Write sends matches the jobs
         ' that follow it.
-        _count = CType(_statii.Count, Byte)
+        _count = CType(_statii.Count, UInt16)
     End Sub
 
     Public Sub AddRange(col As IceTypeCollection(Of JobStatus))
@@ -1365,7 +1371,7 @@ Public Class SendSchedulerStateReply
             Return _count
         End Get
         Set(value As Integer)
-            _count = CType(Math.Max(CInt(_count), 255), Byte)
+            _count = CType(Math.Min(value, 255), Byte)
         End Set
     End Property
 

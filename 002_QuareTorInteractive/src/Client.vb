@@ -388,7 +388,7 @@ Public Class Client
                 If String.IsNullOrEmpty(action_data.localURL) Then Continue For
 
                 ' Build a list of local urls to search for (use to index a list of tasks to delete later)
-                forget_list.Add(action_data.localURL, forget_task)
+                If Not forget_list.ContainsKey(action_data.localURL) Then forget_list.Add(action_data.localURL, forget_task)
             Next
 
             ' Are there any tasks to cancel?
@@ -408,9 +408,10 @@ Public Class Client
                 If action_data Is Nothing Then Continue For
                 If String.IsNullOrEmpty(action_data.localURL) Then Continue For
 
-                ' Remove the entry if it has a forget_task
+                ' Remove the entry and its forget_task if it has one
                 If forget_list.ContainsKey(action_data.localURL) Then
                     remove_list.Add(forget_list(action_data.localURL))
+                    remove_list.Add(schedule_task)
                 End If
             Next
 
@@ -727,6 +728,8 @@ Public Class Client
             End Select
         Catch ex As Exception
             Common.Log.Exception(ex)
+        Finally
+            If response IsNot Nothing Then response.Close()
         End Try
         Return 15
     End Function

@@ -802,7 +802,7 @@ Partial Public Class MainForm
                 End If
 
             Case ClientEvent.GettingTasksFailed
-                UserStatus.ForeColor = NORMAL_COLOR
+                UserStatus.ForeColor = Color.Red
                 UserStatus.Text = "Error, timer download rescheduled"
 
             Case ClientEvent.SendingTasksStarted
@@ -919,6 +919,7 @@ Partial Public Class MainForm
 
         ' Cleared whichever button closed the dialog.
         _notified_proxy_auth = False
+        frm.Dispose()
     End Sub
 
     Private Sub HandleSpecialInstruction(dict As Dictionary(Of String, String))

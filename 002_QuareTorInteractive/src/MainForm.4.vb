@@ -32,7 +32,7 @@ Partial Public Class MainForm
         Log.Debug("Executing {0}", url)
         Dim p As Process = Nothing
 
-        Dim cmd As String = String.Format(url)
+        Dim cmd As String = url
         Try
             p = New Process()
 
@@ -40,6 +40,7 @@ Partial Public Class MainForm
             p.StartInfo.WindowStyle = ProcessWindowStyle.Normal
             p.StartInfo.UseShellExecute = True
             p.Start()
+            p.Dispose()
 
             Return True
         Catch e As Exception

@@ -50,7 +50,7 @@ Public Class PermissionsDialog
         si.FileName = "cmd.exe"
         si.Verb = "runas"
         si.Arguments = String.Format("/c icacls ""{0}"" /T /reset", GetAppPath(""))
-        si.Arguments += String.Format(" && icacls ""{0}"" /T /grant:r Everyone:(OI)(CI)(F)", GetAppPath(""))
+        si.Arguments += String.Format(" && icacls ""{0}"" /T /grant:r ""{1}"":(OI)(CI)(M)", GetAppPath(""), WindowsIdentity.GetCurrent().Name)
 
         Try
             Using p As Process = Process.Start(si)

@@ -149,7 +149,7 @@ Public Module Common
         ' last_mod is sent only after a sync later than the Unix epoch. Before the first sync
         ' the server is asked for the full guide.
         If lastSync > TimeTable.UNIX_EPOCH Then
-            url += String.Format("&last_mod={0}", lastSync.ToLocalTime.ToString("yyyyMMddHmmss"))
+            url += String.Format("&last_mod={0}", lastSync.ToLocalTime.ToString("yyyyMMddHHmmss"))
         End If
         If UserSettings.ShowChannelLogos Then
             url += "&with_channel_logos=1"
@@ -319,7 +319,7 @@ Public Module Common
         Next
         Dim path As String
         For Each path In {PATH_LOGO_CACHE}
-            If Not Directory.Exists(path) Then
+            If Not Directory.Exists(GetAppPath(path)) Then
                 ' The cache folder is created under the application data path.
                 Dim info = Directory.CreateDirectory(GetAppPath(path))
             End If
@@ -402,7 +402,7 @@ Public Module Common
                 My.Computer.Registry.SetValue(REGKEY_SETTINGS, name, value)
             End If
         Catch ex As System.Exception
-            Log.[Error]("Save setting: {0}", ex.ToString)
+            Log?.[Error]("Save setting: {0}", ex.ToString)
         End Try
     End Sub
 

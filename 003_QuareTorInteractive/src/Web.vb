@@ -78,7 +78,7 @@ Public Module Web
                 Common.CopyStream(S, R.GetRequestStream())
                 Using Resp As System.Net.HttpWebResponse = CType(R.GetResponse(), System.Net.HttpWebResponse)
                     Dim ST As IO.StreamReader = New IO.StreamReader(Resp.GetResponseStream())
-                    Using FS As IO.FileStream = IO.File.OpenWrite(Common.GetAppPath("ticket-response.dat"))
+                    Using FS As IO.FileStream = IO.File.Create(Common.GetAppPath("ticket-response.dat"))
                         Common.CopyStream(Resp.GetResponseStream(), FS)
                     End Using
 

@@ -839,7 +839,7 @@ Public Class MediaCenter_Win7
             Dim iceChannel As ChannelInfo = Nothing
             For Each chan As MergedChannel In mceChannels
                 iceChannel = MceChannelToIceChannel(chan)
-                If iceChannel Is Nothing Then Continue For
+                If iceChannel IsNot Nothing Then Exit For
             Next
             If iceChannel Is Nothing Then Return Nothing
 
@@ -1319,14 +1319,16 @@ Public Class MediaCenter_Win7
                 prog.StartInfo.RedirectStandardInput = True
                 prog.Start()
 
-                ' All standard output is logged before standard error, and both are read
-                ' before the exit code is checked.
+                ' Standard error is collected while standard output is logged, so neither pipe can
+                ' fill up and stall loadmxf; its lines are logged after, before the exit code is
+                ' checked.
+                Dim errors As Threading.Tasks.Task(Of String) = prog.StandardError.ReadToEndAsync()
                 While prog.StandardOutput.EndOfStream = False
                     Common.Log.Info(prog.StandardOutput.ReadLine())
                 End While
-                While prog.StandardError.EndOfStream = False
-                    Common.Log.Error(prog.StandardError.ReadLine())
-                End While
+                For Each line As String In errors.Result.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                    Common.Log.Error(line)
+                Next
                 prog.WaitForExit()
 
                 Dim installed As Boolean = False
@@ -1530,6 +1532,7 @@ Public Class MediaCenter_Win7
         If String.IsNullOrEmpty(username) Then Return String.Empty
 
         Dim lineup As Lineup = GetScannedLineup()
+        If lineup Is Nothing Then Return String.Empty
         Dim channels As Microsoft.MediaCenter.Guide.Channels = lineup.UncachedChannels
         If channels Is Nothing OrElse channels.Count = 0 Then
             Return String.Empty
@@ -1609,15 +1612,16 @@ Public Class MediaCenter_Win7
             If di.Exists = False Then Return String.Empty
         End If
 
-        ' The file name is the Base64 of the URL's UTF-16 bytes, so the same URL always maps
-        ' to the same file and a repeat download overwrites it.
-        Dim filename As String = CStr(Convert.ToBase64String(System.Text.Encoding.Unicode.GetBytes(url))) & ".dat"
+        ' The file name is the Base64 of the URL's UTF-16 bytes, with "/" written as "_", so the
+        ' same URL always maps to the same file and a repeat download overwrites it.
+        Dim filename As String = CStr(Convert.ToBase64String(System.Text.Encoding.Unicode.GetBytes(url))).Replace("/", "_") & ".dat"
         Dim filepath As String = cacheDir & Path.DirectorySeparatorChar & filename
 
         'obtain the file..
         Try
-            Dim client As New WebClient
-            client.DownloadFile(url, filepath)
+            Using client As New WebClient
+                client.DownloadFile(url, filepath)
+            End Using
             Return filepath
         Catch ex As Exception
             Common.Log.Exception(ex, Logger.LogLevels.Error)
@@ -1703,7 +1707,7 @@ Public Class MediaCenter_Win7
                   Function(ByVal s As Stream) As Boolean
                       Try
                           Dim local As String = Common.GetAppPath("cache" & Path.DirectorySeparatorChar & filename)
-                          Using s1 As Stream = File.OpenWrite(local)
+                          Using s1 As Stream = File.Create(local)
                               CopyTo(s, s1)
                               localImageUrl = New Uri(local)
                           End Using
@@ -1766,9 +1770,9 @@ Public Class MediaCenter_Win7
             Dim before As ScheduleEntry
             Dim after As ScheduleEntry
             before = s.GetScheduleEntryAfter(entry.EndTime)
-            If before.Id = entry.Id Then Continue For 'error - will get the Ice Task..
+            If before IsNot Nothing AndAlso before.Id = entry.Id Then Continue For 'error - will get the Ice Task..
             after = s.GetScheduleEntryBefore(entry.StartTime)
-            If after.Id = entry.Id Then Continue For
+            If after IsNot Nothing AndAlso after.Id = entry.Id Then Continue For
             If z.CheckIfProgramsMatch(x, entry, before) = True Then
                 If x.StartTime <> entry.StartTime Then
                     entry.StartTime = x.StartTime
@@ -2070,9 +2074,10 @@ Public Class MediaCenter_Win7
         'upload new channel/tuning_plan changes to the QuareTor server
         If UserSettings.ScannedChannelsPosted = False Then
             Try
-                If Not Web.HttpPostString(Common.GetDvbUrl(), WriteScannedChannels(UserSettings.Username), "application/xml") Then Return
-                ' The flag is set only after the post succeeds, so a failed upload is retried
-                ' on a later Update.
+                Dim scanned As String = WriteScannedChannels(UserSettings.Username)
+                If scanned = "" OrElse Not Web.HttpPostString(Common.GetDvbUrl(), scanned, "application/xml") Then Return
+                ' The flag is set only after a list is posted, so a failed or not yet possible
+                ' upload is retried on a later Update.
                 UserSettings.ScannedChannelsPosted = True
                 UserSettings.SaveAll()
             Catch ex As Exception

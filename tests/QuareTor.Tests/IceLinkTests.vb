@@ -55,6 +55,56 @@ Public Class IceLinkTests
         Assert.Equal(New DateTime(2026, 12, 17, 21, 0, 0), timer.startTime.ToDateTime)
         Assert.Equal(90, timer.duration.TotalMinutes)
         Assert.IsType(Of SchedulerTaskRecordActionData)(got.ActionData)
+
+        ' tasks made in one go still have uids of their own
+        Assert.Equal(1000, Enumerable.Range(0, 1000).Select(Function(i) New SchedulerTask().Uid).Distinct().Count())
+    End Sub
+
+    ' A job without args keeps the next one in step, a status survives the outbox file (beside one
+    ' without a job), a state request takes over 255 statuses, the state replies keep their header and
+    ' count, and job uids go on past the 16-bit sequence.
+    <Fact>
+    Public Sub FilerMessagesAndOutboxRoundTrip()
+        Dim reply As New GetFilerJobsReply()
+        Dim copy As New FilerJob() With {.FilerOp = FilerJob.FilerOps.FO_COPY, .FilerArgs = New FilerCopyArgs() With {.SrcURL = "a", .DstUrl = "b"}}
+        reply.FilerJobs.Add(New FilerJob())
+        reply.FilerJobs.Add(copy)
+        Dim ms As New MemoryStream()
+        reply.Write(ms)
+        Assert.Equal(reply.Size(), ms.Length)
+        ms.Position = 0
+        Dim back As IceTypeCollection(Of FilerJob) = New GetFilerJobsReply(ms).FilerJobs
+        Assert.Equal(reply.FilerJobs.Select(Function(j) j.Uid), back.Select(Function(j) j.Uid))
+        Assert.Equal("b", DirectCast(back.Last().FilerArgs, FilerCopyArgs).DstUrl)
+
+        Dim file As String = Path.GetTempFileName()
+        Dim outbox As New FilerOutbox()
+        outbox.SetFilename(file)
+        outbox.Post(copy, "Completed")
+        outbox.Add(New JobStatus())
+        outbox.Save()
+        Dim loaded As New FilerOutbox()
+        loaded.SetFilename(file)
+        loaded.Load()
+        Assert.Equal(copy.Uid, Assert.Single(loaded).job.Uid)
+
+        Dim request As New SendFilerStateRequest()
+        For i As Integer = 1 To 256
+            request.Add(New JobStatus(copy, "Sent"))
+        Next
+        Assert.Equal(256, request.Count)
+
+        ms = New MemoryStream()
+        Dim state As New SendFilerStateReply() With {.Waitingjobs = 3}
+        state.Write(ms)
+        Assert.Equal(state.Size(), ms.Length)
+        ms.Position = 0
+        Assert.Equal(3, New SendFilerStateReply(ms).Waitingjobs)
+        Assert.Equal(3, New SendSchedulerStateReply() With {.WaitingTasks = 3}.WaitingTasks)
+
+        For i As Integer = 1 To 70000
+            FilerJob.NextUid()
+        Next
     End Sub
 
     <Fact>

@@ -291,6 +291,24 @@ Public Class MainFormTests
         Finally
             Directory.Delete(epg)
         End Try
+
+        ' Change gives the user, and no one else, write access (cmd.exe is a script in the current folder)
+        Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+        Dim cmd As String = Path.Combine(dir, "cmd.exe")
+        Directory.CreateDirectory(dir)
+        IO.File.WriteAllText(cmd, "#!/bin/sh" & vbLf & "echo ""$*"" > '" & cmd & ".args'" & vbLf)
+        Process.Start("chmod", "+x """ & cmd & """").WaitForExit()
+        Dim saved As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = dir
+        Try
+            Using dialog As New PermissionsDialog()
+                Answering("Change", Sub() dialog.ShowDialog())
+            End Using
+            Assert.EndsWith(" /T /grant:r " & Security.Principal.WindowsIdentity.GetCurrent().Name & ":(OI)(CI)(M)", IO.File.ReadAllText(cmd & ".args").Trim())
+        Finally
+            Environment.CurrentDirectory = saved
+            Directory.Delete(dir, True)
+        End Try
     End Sub
 
 End Class

@@ -176,6 +176,23 @@ Public Class MediaCenterTests
 
         _mxf = "<empty/>"
         Assert.Equal(QuareTor.Interactive.MediaCenter.EpgLoadStatus.LoadNotRequired, mc.LoadEpg())
+
+        ' a loader that writes much to its error stream still ends, and its exit code counts
+        Dim windir As String = Environment.GetEnvironmentVariable("windir")
+        Dim loader As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString(), "ehome", "loadmxf.exe")
+        Directory.CreateDirectory(Path.GetDirectoryName(loader))
+        File.WriteAllText(loader, "#!/bin/sh" & vbLf & "head -c 200000 /dev/zero | tr '\0' e >&2" & vbLf & "exit 3" & vbLf)
+        Process.Start("chmod", "+x """ & loader & """").WaitForExit()
+        Environment.SetEnvironmentVariable("windir", Path.GetDirectoryName(Path.GetDirectoryName(loader)))
+        _mxf = Guide()
+        Try
+            Dim load As Tasks.Task(Of QuareTor.Interactive.MediaCenter.EpgLoadStatus) = Tasks.Task.Run(Function() mc.LoadEpg())
+            Assert.True(load.Wait(30000))
+            Assert.Equal(QuareTor.Interactive.MediaCenter.EpgLoadStatus.LoadDownloadFailed, load.Result)
+        Finally
+            Environment.SetEnvironmentVariable("windir", windir)
+            Directory.Delete(Path.GetDirectoryName(Path.GetDirectoryName(loader)), True)
+        End Try
     End Sub
 
     <Fact>
@@ -238,8 +255,10 @@ Public Class MediaCenterTests
         IceCache.Devices.AddUnique(New Device() With {.Id = 1, .Label = "Lounge PC"})
         IceCache.Devices.SetCurrentDevice("Lounge PC")
         IceCache.ScheduledRequests.Add(New ScheduledRequest("!Booking!gone", RecordTask(_upcoming, 90)))
+        ' the booking's channel number 2 is also on a later channel that maps to no guide channel
         EditStore(Sub(root) root.Add(<Booking id="900" uid="!Guide!900" state="WaitingForParentSeriesResolution" originator="Media Center Guide"
-                                         ChannelID="2" start=<%= _upcoming.ToString("s") & "Z" %> end=<%= _upcoming.AddMinutes(90).ToString("s") & "Z" %>/>))
+                                         ChannelID="2" start=<%= _upcoming.ToString("s") & "Z" %> end=<%= _upcoming.AddMinutes(90).ToString("s") & "Z" %>/>,
+                                     <Channel id="44" uid="!MergedChannel!2b" lineup="2" service="13" number="2" merged="true" primary="23"/>))
         TimeTable.SetTimeout("next_disable_inband", 0, True)
         Dim received As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
         Dim dvb As New QuareTorServer.StandInServer(received, 0)

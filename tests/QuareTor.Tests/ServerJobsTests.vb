@@ -177,6 +177,20 @@ Public Class ServerJobsTests
             s.Client.ServerSync()
             Assert.Equal({CByte(SchedulerTask.SchedulerTaskAction.TA_RECORD), CByte(SchedulerTask.SchedulerTaskAction.TA_FORGET)}, IceCache.SchedulerInbox.Select(Function(t) t.TaskAction))
 
+            ' a record and the forget of its booking cancel out; a second forget of that recording stays
+            Dim record As SchedulerTask = IceCache.SchedulerInbox.First()
+            Dim twice As New SchedulerTask() With {.TaskData = record.TaskData, .TaskAction = record.TaskAction, .ActionData = record.ActionData}
+            Dim ms As New MemoryStream()
+            twice.Write(ms)
+            ms.Position = 0
+            Dim forgetTwice As New SchedulerTask(ms) With {.TaskAction = SchedulerTask.SchedulerTaskAction.TA_FORGET, .ActionData = New SchedulerTaskForgetActionData()}
+            IceCache.SchedulerQueue.AddUnique(record)
+            IceCache.SchedulerQueue.AddUnique(twice)
+            IceCache.SchedulerInbox.AddUnique(forgetTwice)
+            StandIn.Invoke(s.Client, "CombineAddsAndDeletes")
+            IceCache.SchedulerQueue.Clear()
+            Assert.Equal({forgetTwice.Uid}, IceCache.SchedulerInbox.Select(Function(t) t.Uid))
+
             ' without a device only the guide step runs
             StandIn.Ctl(Of ComboBox)(s.Form, "DeviceList").SelectedItem = "No device - just guide"
             Dim asked As String = s.Received("server.log")
@@ -251,6 +265,7 @@ Public Class ServerJobsTests
             Assert.Equal({"You must provide a valid name or username.", "You must provide a valid email address.", "You must provide a description of the problem"}, shown)
 
             Text(s.Form, "SupportDescriptionField").Text = "The guide stops at midnight."
+            File.WriteAllText(Common.GetAppPath("ticket-response.dat"), New String("x"c, 100))
             StandIn.Invoke(s.Form, "SendReportButton_Click")
             StandIn.Invoke(s.Client, "SubmitReports")
             Assert.Equal("Report sent. Thankyou!", s.Status.Text)
@@ -258,6 +273,7 @@ Public Class ServerJobsTests
             Assert.Equal("viewer1@example.com", ticket(Array.IndexOf(ticket, "-- email -- ") + 1))
             Dim body As IEnumerable(Of String) = ticket.SkipWhile(Function(l) l <> "-- body -- ").Skip(1).TakeWhile(Function(l) l <> "-- logs --")
             Assert.StartsWith("The guide stops at midnight.", System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(String.Concat(body))))
+            Assert.Equal("ticket_1 received from viewer1", File.ReadAllText(Common.GetAppPath("ticket-response.dat")))
         End Using
     End Sub
 

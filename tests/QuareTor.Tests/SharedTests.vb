@@ -25,4 +25,15 @@ Public Class SharedTests
         Assert.Equal("127.0.0.1", UserSettings.ProxyHost)
     End Sub
 
+    <Fact>
+    Public Sub GuideUrlAsksForChangesSinceTheLastSync()
+        Dim saved As Date = TimeTable.GetLastSyncTime
+        TimeTable.SetLastSyncTime(New DateTime(2026, 12, 16, 9, 5, 7, DateTimeKind.Local))
+        Try
+            Assert.Contains("&last_mod=20261216090507", Common.GetEpgUrl())
+        Finally
+            TimeTable.SetLastSyncTime(saved)
+        End Try
+    End Sub
+
 End Class
