@@ -87,7 +87,6 @@ Public Class Client
             Case Else
                 _media_center = Nothing
                 _unsupported_os = True
-                Exit Select
         End Select
     End Sub
 
@@ -141,7 +140,7 @@ Public Class Client
     End Function
 
     ' Interrupt the running client
-    Public Sub [WakeUp]()
+    Public Sub WakeUp()
         _wake_up = True
     End Sub
 
@@ -168,8 +167,7 @@ Public Class Client
         End If
 
         Try
-            Dim entry As IPHostEntry
-            entry = Dns.GetHostEntry("sync.tvlistings.example")
+            Dns.GetHostEntry("sync.tvlistings.example")
 
             If _internet_failures > 0 Then
                 Common.Log.Info("")
@@ -271,8 +269,7 @@ Public Class Client
             _configured = configured
 
             If Not _configured Then
-                Dim args As New ClientEvents.ClientEventArgs(ClientEvents.ClientEvent.MediaCenterUnconfigured, Nothing)
-                RaiseEvent ClientEventOccurred(Me, args)
+                RaiseEvent ClientEventOccurred(Me, New ClientEvents.ClientEventArgs(ClientEvents.ClientEvent.MediaCenterUnconfigured, Nothing))
                 Return False
             End If
         End If
@@ -297,12 +294,12 @@ Public Class Client
     '
     Private Sub LoadState()
         ' File names for each of the database entries
-        IceCache.Channels.SetFilename(Common.GetAppPath("channels.dat"))
-        IceCache.ScheduledRequests.SetFilename(Common.GetAppPath("mappings.dat"))
-        IceCache.SchedulerOutbox.SetFilename(Common.GetAppPath("scheduler_outbox.dat"))
-        IceCache.SchedulerQueue.SetFilename(Common.GetAppPath("scheduler_queue.dat"))
-        IceCache.SchedulerInbox.SetFilename(Common.GetAppPath("scheduler_inbox.dat"))
-        IceCache.SchedulerExceptions.SetFilename(Common.GetAppPath("scheduler_exceptions.dat"))
+        IceCache.Channels.SetFilename(Common.GetAppPath(Common.FILE_CHANNELS))
+        IceCache.ScheduledRequests.SetFilename(Common.GetAppPath(Common.FILE_MAPPINGS))
+        IceCache.SchedulerOutbox.SetFilename(Common.GetAppPath(Common.FILE_SCHEDULER_OUTBOX))
+        IceCache.SchedulerQueue.SetFilename(Common.GetAppPath(Common.FILE_SCHEDULER_QUEUE))
+        IceCache.SchedulerInbox.SetFilename(Common.GetAppPath(Common.FILE_SCHEDULER_INBOX))
+        IceCache.SchedulerExceptions.SetFilename(Common.GetAppPath(Common.FILE_SCHEDULER_EXCEPTIONS))
 
         ' Load from filesystem
         IceCache.ScheduledRequests.Load()
@@ -327,9 +324,8 @@ Public Class Client
         Dim log_size As Long = Common.Log.Size()
         If log_size > MAX_LOGFILE_SIZE Then
             ' Rotate the logfile at approximately 2 Mb log entries
-            Common.Log.Rotate(Common.GetAppPath("ice.log") + ".1")
-            Dim args As Object() = {log_size \ 1024}
-            Common.Log.Info("Rotated the logfile at {0} kb", args)
+            Common.Log.Rotate(Common.GetAppPath(Common.FILE_LOG) + ".1")
+            Common.Log.Info("Rotated the logfile at {0} kb", log_size \ 1024)
         End If
     End Sub
 
@@ -362,8 +358,7 @@ Public Class Client
         Dim forget_action As SchedulerTaskForgetActionData = TryCast(forget_task.ActionData, SchedulerTaskForgetActionData)
         If forget_action Is Nothing Then Return Nothing
 
-        Dim task As SchedulerTask = IceCache.SchedulerQueue.Find(Function(task_ As SchedulerTask) task_.Uid = forget_task.Uid)
-        Return task
+        Return IceCache.SchedulerQueue.Find(Function(queued As SchedulerTask) queued.Uid = forget_task.Uid)
     End Function
 
     ''
@@ -553,7 +548,7 @@ Public Class Client
                 Common.Log.Info("======================================================")
 
                 ' Rotate the logfile
-                Common.Log.Rotate(Common.GetAppPath("ice.log"))
+                Common.Log.Rotate(Common.GetAppPath(Common.FILE_LOG))
 
                 ' Attempt to encode the previous log for upload
                 Try
@@ -600,7 +595,7 @@ Public Class Client
 
         ' Force a report to be submitted as soon as possible
         TimeTable.SetTimeout("next_submit_report", 0, True)
-        [WakeUp]()
+        WakeUp()
     End Sub
 
     Private Sub DumpStream(ByVal stream As Stream)
@@ -884,23 +879,18 @@ Public Class Client
                 Select Case node.InnerText
                     Case "return_code"
                         Integer.TryParse(node.NextSibling.InnerText, returnCode)
-                        Exit Select
                     Case "id"
                         current_device = New Device()
                         Integer.TryParse(node.NextSibling.InnerText, current_device.Id)
-                        Exit Select
                     Case "label"
                         current_device.Label = node.NextSibling.InnerText
-                        Exit Select
                     Case "manufacturer"
                         current_device.Manufacturer = node.NextSibling.InnerText
-                        Exit Select
                     Case "model"
                         current_device.Model = node.NextSibling.InnerText
                         ' this is the last value we read, so save to collection here
                         IceCache.Devices.AddUnique(current_device)
                         Common.Log.Info("  Device {0} - {1}", current_device.Id, current_device.Label)
-                        Exit Select
                 End Select
                 If returnCode <> 0 Then
                     Return False
@@ -988,7 +978,7 @@ Public Class Client
             min_wait_minutes = HttpErrorHandler(DirectCast(e.Response, HttpWebResponse))
         Catch e As Exception
             Common.Log.Exception(e)
-            min_wait_minutes = 15
+            min_wait_minutes = Common.ERROR_WAIT_MINUTES
         End Try
         Return False
     End Function
@@ -1043,7 +1033,7 @@ Public Class Client
             min_wait_minutes = HttpErrorHandler(DirectCast(e.Response, HttpWebResponse))
         Catch e As Exception
             Common.Log.Exception(e)
-            min_wait_minutes = 15
+            min_wait_minutes = Common.ERROR_WAIT_MINUTES
         End Try
         Return False
     End Function
@@ -1071,7 +1061,7 @@ Public Class Client
                 SyncLock IceCache.Lock
                     IceCache.SchedulerOutbox.Clear()
                     IceCache.SchedulerOutbox.Save()
-                    TimeTable.SetTimeout("next_send_scheduler_state", CInt(ReplyMsg.MessageWaitMinutes), True)
+                    TimeTable.SetTimeout("next_send_scheduler_state", ReplyMsg.MessageWaitMinutes, True)
                     TimeTable.SetTimeout("last_scheduler_update", 0, True)
                 End SyncLock
 
@@ -1086,7 +1076,7 @@ Public Class Client
             min_wait_minutes = HttpErrorHandler(DirectCast(e.Response, HttpWebResponse))
         Catch e As Exception
             Common.Log.Exception(e)
-            min_wait_minutes = 15
+            min_wait_minutes = Common.ERROR_WAIT_MINUTES
         End Try
 
         ' Default to retry at x minutes

@@ -14,10 +14,6 @@ Partial Public Class MainForm
     Private WithEvents InteractiveTabs As System.Windows.Forms.TabControl
     Private WithEvents GroupBox1 As System.Windows.Forms.GroupBox
 
-#Region "Members"
-
-#End Region
-
 #Region " Properties "
 
     Public Property IceClient() As Client
@@ -58,21 +54,18 @@ Partial Public Class MainForm
     Private Sub UnhandledThreadHandler(ByVal sender As Object, ByVal e As ThreadExceptionEventArgs)
         ' Exceptions on the UI thread are only logged. Because a handler is attached, Windows
         ' Forms shows no error dialog and the application keeps running.
-        Dim ex As Exception = e.Exception
-
-        If Not Common.Log Is Nothing Then
-            Common.Log.Error("Unhandled thread exception {0}", ex.ToString())
+        If Common.Log IsNot Nothing Then
+            Common.Log.Error("Unhandled thread exception {0}", e.Exception.ToString())
         End If
     End Sub
 
     ' Create the exception handlers
     Private Sub InitialiseExceptionHandlers()
-        If Not Common.Log Is Nothing Then
+        If Common.Log IsNot Nothing Then
             Common.Log.Debug("installing exception handlers...")
         End If
 
-        Dim domain As AppDomain = AppDomain.CurrentDomain
-        AddHandler domain.UnhandledException, AddressOf UnhandledExceptionHandler
+        AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf UnhandledExceptionHandler
         AddHandler Application.ThreadException, AddressOf UnhandledThreadHandler
     End Sub
 
@@ -362,7 +355,6 @@ Partial Public Class MainForm
 
 
         ' Proxy page ..
-        AutoStartCheckbox.Checked = UserSettings.AutoSync
 
         ' An unrecognised or empty proxy type falls back to "none".
         Select Case UserSettings.ProxyType

@@ -38,16 +38,16 @@ Partial Public Class MainForm
             ' The system proxy is resolved for the service URL, because system rules can differ
             ' per destination.
             web_proxy = WebRequest.GetSystemWebProxy()
-            Dim myuri As New Uri(GetIceLinkUrl())
-            Dim myProxyUri As Uri = web_proxy.GetProxy(myuri)
+            Dim serviceUri As New Uri(GetIceLinkUrl())
+            Dim proxyUri As Uri = web_proxy.GetProxy(serviceUri)
 
             ' GetProxy returns the destination itself when no proxy applies. Equal URIs therefore
             ' mean a direct connection, and the host and port are left blank.
-            ProxyHostField.Text = IIf(myuri.Equals(myProxyUri), "", myProxyUri.Host)
+            ProxyHostField.Text = IIf(serviceUri.Equals(proxyUri), "", proxyUri.Host)
             ProxyHostField.Enabled = False
             ProxyHostLabel.Enabled = False
 
-            ProxyPortField.Text = IIf(myuri.Equals(myProxyUri), "", myProxyUri.Port)
+            ProxyPortField.Text = IIf(serviceUri.Equals(proxyUri), "", proxyUri.Port)
             ProxyPortField.Enabled = False
             ProxyPortLabel.Enabled = False
 
@@ -230,7 +230,7 @@ Partial Public Class MainForm
         SaveRequired(True)
     End Sub
 
-    Private Sub runAtStartupCheckbox_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles AutoStartCheckbox.Click
+    Private Sub AutoStartCheckbox_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles AutoStartCheckbox.Click
         If _ignore_events Then
             Exit Sub
         End If
@@ -306,8 +306,6 @@ Partial Public Class MainForm
 
         ' add "no device - just guide" "device" -- so it can be reselected
         DeviceList.Items.Add(NO_DEVICE_LABEL)
-
-        sel_text = Nothing
 
         ' select current device in Combobox -- if possible
 
@@ -390,9 +388,9 @@ Partial Public Class MainForm
     End Sub
 
     ' APPLY AND CANCEL BUTTONS
-    Private Sub SaveRequired(ByVal b As Boolean)
-        SaveButton.Enabled = b
-        MyCancelButton.Enabled = b
+    Private Sub SaveRequired(ByVal required As Boolean)
+        SaveButton.Enabled = required
+        MyCancelButton.Enabled = required
     End Sub
 
     Private Sub SaveButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SaveButton.Click
@@ -401,17 +399,17 @@ Partial Public Class MainForm
         Log.Debug("User clicks Apply")
 
         ' authorisation
-        Dim _restart_needed As Boolean = False
+        Dim credentialsChanged As Boolean = False
 
         ' A changed username or password sets the flag that triggers a fresh login after saving.
         If UserSettings.Username <> UsernameField.Text Then
             UserSettings.Username = UsernameField.Text
-            _restart_needed = True
+            credentialsChanged = True
         End If
 
         If UserSettings.Password <> PasswordField.Text Then
             UserSettings.Password = PasswordField.Text
-            _restart_needed = True
+            credentialsChanged = True
         End If
 
         ' device
@@ -460,7 +458,7 @@ Partial Public Class MainForm
 
         ' Zeroing next_login and waking the client makes the login run now instead of at its
         ' scheduled time.
-        If _restart_needed Then
+        If credentialsChanged Then
 
             TimeTable.SetTimeout("next_login", 0, True)
             UserSettings.RetryAuth = True
@@ -607,14 +605,14 @@ Partial Public Class MainForm
             LogViewer.SuspendLayout()
 
             ' lock widths
-            LogViewer.Columns(0).Resizable = DataGridViewTriState.[False]
-            LogViewer.Columns(1).Resizable = DataGridViewTriState.[False]
+            LogViewer.Columns(0).Resizable = DataGridViewTriState.False
+            LogViewer.Columns(1).Resizable = DataGridViewTriState.False
 
-            Dim indx As Integer = LogViewer.Rows.Add(logTime, level, text)
+            Dim rowIndex As Integer = LogViewer.Rows.Add(logTime, level, text)
             If LogViewer.RowCount > 0 Then
-                LogViewer.FirstDisplayedScrollingRowIndex = indx
+                LogViewer.FirstDisplayedScrollingRowIndex = rowIndex
             End If
-            Dim style As DataGridViewCellStyle = LogViewer.Rows(indx).DefaultCellStyle
+            Dim style As DataGridViewCellStyle = LogViewer.Rows(rowIndex).DefaultCellStyle
 
             Select Case level
                 Case Logger.LogLevels.Warning
@@ -629,8 +627,8 @@ Partial Public Class MainForm
                     style.ForeColor = LogViewer.DefaultCellStyle.SelectionForeColor
             End Select
 
-            ' Keeps the grid bounded by dropping the oldest rows. With a limit of 500, adding row
-            ' 501 removes row 0.
+            ' Keeps the grid bounded by dropping the oldest rows. With a limit of 1000, adding row
+            ' 1001 removes row 0.
             While LogViewer.RowCount > MAX_LOGVIEWER_LINES
                 LogViewer.Rows.RemoveAt(0)
             End While
@@ -651,7 +649,7 @@ Partial Public Class MainForm
 
     Private Sub ClearLogButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ClearLogButton.Click
         ' The file log is rotated to ice.log.1 as well as the grid being cleared.
-        Log.Rotate(GetAppPath("ice.log") & ".1")
+        Log.Rotate(GetAppPath(FILE_LOG) & ".1")
         LogViewer.Rows.Clear()
     End Sub
 
@@ -692,7 +690,7 @@ Partial Public Class MainForm
                 ' visible.
                 If WindowState = FormWindowState.Minimized Then
                     notifyIcon.ShowBalloonTip(BALLOON_NOTIFY_TIME, "QuareTor Interactive", "Authorisation failed",
-                                              ToolTipIcon.[Error])
+                                              ToolTipIcon.Error)
                 End If
                 UserStatus.ForeColor = Color.Red
                 UserStatus.Text = MSG_NOT_LOGGED_IN
@@ -902,11 +900,6 @@ Partial Public Class MainForm
         frm.ShowDialog(Me)
         ' the dialog sets these values
         If frm.DialogResult = Windows.Forms.DialogResult.OK Then
-            ' hmmmm. We probably don't want to store this on the disk
-            Dim credentials As NetworkCredential = _
-                New NetworkCredential(UserSettings.ProxyUser,
-                                      UserSettings.ProxyPass,
-                                      UserSettings.ProxyDomain)
             ' Forces an immediate login retry with the proxy settings now held.
             UserSettings.RetryAuth = True
             TimeTable.SetTimeout("next_login", 0, True)
@@ -1003,7 +996,7 @@ Partial Public Class MainForm
 
     ' SUPPORT PAGE
 
-    Private Sub ResetSyncButton_Click(
+    Private Sub ResetGetTasksButton_Click(
                 sender As System.Object,
                 e As System.EventArgs
             ) Handles ResetGetTasksButton.Click

@@ -3,10 +3,6 @@ Imports System.Net.NetworkInformation
 Partial Public Class MainForm
     Inherits System.Windows.Forms.Form
     Implements Logging.ILogViewer
-#Region "Class Variables"
-
-#End Region
-
 #Region "Application shutdown support"
 
     Private Sub Terminate()
@@ -32,11 +28,10 @@ Partial Public Class MainForm
         Log.Debug("Executing {0}", url)
         Dim p As Process = Nothing
 
-        Dim cmd As String = url
         Try
             p = New Process()
 
-            p.StartInfo.FileName = cmd
+            p.StartInfo.FileName = url
             p.StartInfo.WindowStyle = ProcessWindowStyle.Normal
             p.StartInfo.UseShellExecute = True
             p.Start()
@@ -44,7 +39,7 @@ Partial Public Class MainForm
 
             Return True
         Catch e As Exception
-            Log.Error("failed to execute {0}", cmd)
+            Log.Error("failed to execute {0}", url)
             Log.Exception(e, Logging.Logger.LogLevels.Warning)
         End Try
 

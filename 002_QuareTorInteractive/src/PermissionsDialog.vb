@@ -22,10 +22,10 @@ Public Class PermissionsDialog
         NativeMethods.PostMessage(btn.Handle, NativeMethods.BCM_SETSHIELD, IntPtr.Zero, New IntPtr(1))
     End Sub
 
-    Private Sub OK_Button_Click(sender As Object, e As EventArgs) Handles Change_Button.Click
+    Private Sub Change_Button_Click(sender As Object, e As EventArgs) Handles Change_Button.Click
         Try
             Change_Button.Enabled = False
-            Execute()
+            ResetFolderPermissions()
             DialogResult = System.Windows.Forms.DialogResult.OK
             Close()
         Finally
@@ -33,13 +33,13 @@ Public Class PermissionsDialog
         End Try
     End Sub
 
-    Private Sub Cancel_Button_Click(sender As Object, e As EventArgs) Handles Exit_Button.Click
+    Private Sub Exit_Button_Click(sender As Object, e As EventArgs) Handles Exit_Button.Click
         ' Show abort result
         DialogResult = System.Windows.Forms.DialogResult.Abort
         Close()
     End Sub
 
-    Private Sub Execute()
+    Private Sub ResetFolderPermissions()
         Dim si As New ProcessStartInfo
         si.UseShellExecute = True
         si.ErrorDialog = True
