@@ -4,7 +4,7 @@
 # check, MONO_IOMAP for the code's "\" paths, and Xvfb when there is no display.
 set -u
 cd "$(dirname "$0")"
-exe=002_QuareTorInteractive/src/bin/Debug/net48/QuareTorInteractive.exe
+exe=QuareTorInteractive/src/bin/Debug/net48/QuareTorInteractive.exe
 [ -f "$exe" ] || dotnet build QuareTor.slnx -nologo -v q || exit 1
 
 # Application.CommonAppDataPath under Mono, with the version cut to Major.MajorRevision
