@@ -48,28 +48,28 @@ Public Module AutoStart
     Public Sub EnableWindowsAutoStart(ByVal name As String, ByVal path As String)
 
         Try
-            Dim _Regkey As RegistryKey
+            Dim runKey As RegistryKey
             '' CreateSubKey() fails to return the key, if its already exist.
             '' however, DeleteSubKeyTree() causes to throw an exception
             '' this logic works fine for all scenarios (register and unregister under different users)
 
-            _Regkey =
+            runKey =
                 My.Computer.Registry.CurrentUser.OpenSubKey(AUTORUNKEY, True)
             ' OpenSubKey returns Nothing when the key is absent, so only then is it created and
             ' existing values under it are kept.
-            If _Regkey Is Nothing Then
-                _Regkey =
+            If runKey Is Nothing Then
+                runKey =
                     My.Computer.Registry.CurrentUser.CreateSubKey(AUTORUNKEY, RegistryKeyPermissionCheck.ReadWriteSubTree)
             End If
             ' CreateSubKey can also return Nothing; that case is logged as an error rather than
             ' thrown.
-            If _Regkey Is Nothing Then
+            If runKey Is Nothing Then
                 Common.Log.Error("failed to create auto-startup key: {0}", AUTORUNKEY)
             Else
                 ' Writing overwrites any earlier value with the same name, so enabling twice
                 ' leaves one entry holding the latest path.
-                _Regkey.SetValue(name, path, RegistryValueKind.String)
-                _Regkey.Close()
+                runKey.SetValue(name, path, RegistryValueKind.String)
+                runKey.Close()
                 Common.Log.Info(" Application auto-start is enabled")
             End If
         Catch ex As Exception
@@ -86,22 +86,22 @@ Public Module AutoStart
     Public Sub EnableWindowsAutoStart(ByVal sid As SecurityIdentifier, ByVal name As String, ByVal path As String)
 
         Try
-            Dim _Regkey As Microsoft.Win32.RegistryKey
+            Dim runKey As RegistryKey
             '' CreateSubKey() fails to return the key, if its already exist.
             '' however, DeleteSubKeyTree() causes to throw an exception
             '' this logic works fine for all scenarios (register and unregister under different users)
 
-            _Regkey =
+            runKey =
                 My.Computer.Registry.Users.OpenSubKey(sid.Value & "\" & AUTORUNKEY, True)
-            If _Regkey Is Nothing Then
-                _Regkey =
+            If runKey Is Nothing Then
+                runKey =
                     My.Computer.Registry.Users.CreateSubKey(sid.Value & "\" & AUTORUNKEY, RegistryKeyPermissionCheck.ReadWriteSubTree)
             End If
-            If _Regkey Is Nothing Then
+            If runKey Is Nothing Then
                 Common.Log.Error("failed to create auto-startup key: {0}", AUTORUNKEY)
             Else
-                _Regkey.SetValue(name, path, RegistryValueKind.String)
-                _Regkey.Close()
+                runKey.SetValue(name, path, RegistryValueKind.String)
+                runKey.Close()
                 Common.Log.Info(" Application auto-start is enabled")
             End If
         Catch ex As Exception
@@ -116,16 +116,16 @@ Public Module AutoStart
     ''' </summary>
     Public Sub DisableWindowsAutoStart(ByVal name As String, ByVal path As String)
         Try
-            Dim _Regkey As Microsoft.Win32.RegistryKey
-            _Regkey = My.Computer.Registry.CurrentUser.OpenSubKey(AUTORUNKEY, True)
+            Dim runKey As RegistryKey
+            runKey = My.Computer.Registry.CurrentUser.OpenSubKey(AUTORUNKEY, True)
             ' No Run key means no entry to remove; this returns without logging.
-            If _Regkey Is Nothing Then Return
-            If _Regkey.GetValue(name) IsNot Nothing Then
+            If runKey Is Nothing Then Return
+            If runKey.GetValue(name) IsNot Nothing Then
                 ' With throwOnMissingValue set to False, a value removed between the check and
                 ' this call does not raise.
-                _Regkey.DeleteValue(name, False)
+                runKey.DeleteValue(name, False)
             End If
-            _Regkey.Close()
+            runKey.Close()
             Common.Log.Info("Application auto-start is disabled")
         Catch ex As Exception
             Common.Log.Exception(ex, Logger.LogLevels.Error)
@@ -137,14 +137,14 @@ Public Module AutoStart
     ''' </summary>
     Public Sub DisableWindowsAutoStart(ByVal sid As SecurityIdentifier, ByVal name As String, ByVal path As String)
         Try
-            Dim _Regkey As Microsoft.Win32.RegistryKey
-            _Regkey = My.Computer.Registry.Users.OpenSubKey(sid.Value & "\" & AUTORUNKEY, True)
+            Dim runKey As RegistryKey
+            runKey = My.Computer.Registry.Users.OpenSubKey(sid.Value & "\" & AUTORUNKEY, True)
             ' Same early return as above, for the given user's hive.
-            If _Regkey Is Nothing Then Return
-            If _Regkey.GetValue(name) IsNot Nothing Then
-                _Regkey.DeleteValue(name, False)
+            If runKey Is Nothing Then Return
+            If runKey.GetValue(name) IsNot Nothing Then
+                runKey.DeleteValue(name, False)
             End If
-            _Regkey.Close()
+            runKey.Close()
             Common.Log.Info("Application auto-start is disabled")
         Catch ex As Exception
             Common.Log.Exception(ex, Logger.LogLevels.Error)

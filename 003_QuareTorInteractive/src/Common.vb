@@ -30,10 +30,10 @@ Public Module Common
 
     Public Const QUARETOR_APPID_XP As Integer = 7
 
-    Public Const QUARETOR_APPID_VISTA As Integer = (13)
+    Public Const QUARETOR_APPID_VISTA As Integer = 13
 
-    Public Const QUARETOR_APPID_WIN7 As Integer = (21)
-    Public Const QUARETOR_APPID_WIN8 As Integer = (23)
+    Public Const QUARETOR_APPID_WIN7 As Integer = 21
+    Public Const QUARETOR_APPID_WIN8 As Integer = 23
 
     Public Const QUARETOR_APPNAME_UNKNOWN As String = "QuareTor Interactive Unknown"
 
@@ -82,8 +82,8 @@ Public Module Common
     ''' <summary>
     ''' None, and any value outside the enum, both map to "none".
     ''' </summary>
-    Public Function PaddingTypeString(ByVal t As PaddingType) As String
-        Select Case t
+    Public Function PaddingTypeString(ByVal paddingType As PaddingType) As String
+        Select Case paddingType
             Case PaddingType.Soft
                 Return "soft"
 
@@ -161,7 +161,7 @@ Public Module Common
     ''' Fixed address that ignores both UseHttps and OverrideServer.
     ''' </summary>
     Public Function GetWebticketUrl() As String
-        Return String.Format("http://www.tvguide.example/cgi-bin/epg2/webticket.cgi")
+        Return "http://www.tvguide.example/cgi-bin/epg2/webticket.cgi"
     End Function
 
 
@@ -186,8 +186,7 @@ Public Module Common
 
     Public Function GetDvbUrl() As String
         ' Always HTTPS, whatever UseHttps is set to.
-        Dim openUrl As String = String.Format("https://www.tvguide.example/cgi-bin/epg3/webdvb.cgi")
-        Return openUrl
+        Return "https://www.tvguide.example/cgi-bin/epg3/webdvb.cgi"
     End Function
 
 
@@ -213,8 +212,8 @@ Public Module Common
     Public Function IsAdmin() As Boolean
         ' Under UAC a non-elevated administrator token reports False here.
         Dim id As WindowsIdentity = WindowsIdentity.GetCurrent()
-        Dim prin As WindowsPrincipal = New WindowsPrincipal(id)
-        Return prin.IsInRole(WindowsBuiltInRole.Administrator)
+        Dim principal As WindowsPrincipal = New WindowsPrincipal(id)
+        Return principal.IsInRole(WindowsBuiltInRole.Administrator)
     End Function
 
 
@@ -241,9 +240,9 @@ Public Module Common
         Dim path = Application.CommonAppDataPath
         Dim newVer As String = String.Format("{0}.{1}", My.Application.Info.Version.Major,
                                              My.Application.Info.Version.MajorRevision)
-        Dim res = path.Replace(GetAppVersion(), newVer)
+        Dim versionedPath = path.Replace(GetAppVersion(), newVer)
         ' With no part, the versioned folder itself is returned.
-        Return CStr(IIf(String.IsNullOrEmpty(part), res, String.Format("{0}\{1}", res, part)))
+        Return CStr(IIf(String.IsNullOrEmpty(part), versionedPath, String.Format("{0}\{1}", versionedPath, part)))
     End Function
 
 
@@ -285,7 +284,7 @@ Public Module Common
 
 
     Public Function GetAppMinorVersion() As Short
-        Return CShort(My.Application.Info.Version.MinorRevision)
+        Return My.Application.Info.Version.MinorRevision
     End Function
 
 
@@ -321,7 +320,7 @@ Public Module Common
         For Each path In {PATH_LOGO_CACHE}
             If Not Directory.Exists(GetAppPath(path)) Then
                 ' The cache folder is created under the application data path.
-                Dim info = Directory.CreateDirectory(GetAppPath(path))
+                Directory.CreateDirectory(GetAppPath(path))
             End If
         Next
         Return True
@@ -350,8 +349,8 @@ Public Module Common
     End Function
 
 
-    Public Function Encrypt(ByVal thing As String) As String
-        Return Crypt.enc(thing)
+    Public Function Encrypt(ByVal plainText As String) As String
+        Return Crypt.Encrypt(plainText)
     End Function
 
 
@@ -359,9 +358,9 @@ Public Module Common
     ''' Any failure during decryption, such as bad Base64 or data encrypted under another key,
     ''' returns an empty string instead of throwing.
     ''' </summary>
-    Public Function Decrypt(ByVal thing As String) As String
+    Public Function Decrypt(ByVal cipherText As String) As String
         Try
-            Return Crypt.decrypt(thing)
+            Return Crypt.Decrypt(cipherText)
         Catch ex As System.Exception
             Return ""
         End Try
@@ -388,7 +387,7 @@ Public Module Common
             ' example the string "abc" read as Integer.
             Return CType(LoadSetting(name, defaultValue), T)
         Catch ex As System.Exception
-            Return CType(defaultValue, T)
+            Return defaultValue
         End Try
     End Function
 
@@ -398,11 +397,11 @@ Public Module Common
             ' A Nothing value is skipped, so a setting cannot be cleared through this method.
             ' The registry value kind follows the runtime type of value: Integer becomes DWord
             ' and String becomes String.
-            If (Nothing IsNot value) Then
+            If value IsNot Nothing Then
                 My.Computer.Registry.SetValue(REGKEY_SETTINGS, name, value)
             End If
         Catch ex As System.Exception
-            Log?.[Error]("Save setting: {0}", ex.ToString)
+            Log?.Error("Save setting: {0}", ex.ToString)
         End Try
     End Sub
 
@@ -443,7 +442,7 @@ Public Module Common
     Public Sub EncodeBase64Stream(ByVal src As String, ByVal dst As IO.Stream, ByVal encoding As Encoding)
         ' A Nothing encoding falls back to UTF-8.
         If (encoding Is Nothing) Then
-            encoding = encoding.UTF8
+            encoding = System.Text.Encoding.UTF8
         End If
         Using stream As New IO.MemoryStream(encoding.GetBytes(src))
             EncodeBase64Stream(stream, dst)
@@ -536,13 +535,11 @@ Public Module Common
 
         ' typeName must be namespace-qualified. An unknown type gives Nothing, not an
         ' exception.
-        Dim result = myAssembly.GetType(typeName)
-        Return result
+        Return myAssembly.GetType(typeName)
     End Function
 
 
     Public Function GetPrivateField(ByVal tt As Type, ByVal fieldName As String) As Object
-        Dim ret As Object = Nothing
         If (tt Is Nothing) Then
             Throw New ArgumentNullException("type")
         End If
@@ -568,8 +565,7 @@ Public Module Common
                                                                 tt.FullName))
         End If
         ' The value is read with no target instance, so only static fields can be read.
-        ret = fi.GetValue(Nothing)
-        Return ret
+        Return fi.GetValue(Nothing)
     End Function
 
 
@@ -647,7 +643,7 @@ Public Module Common
         ' memberName is returned.
         Dim mis As Reflection.MemberInfo() = t.GetMember(memberName, Reflection.MemberTypes.Property, bindingFlags)
 
-        If (mis Is Nothing OrElse mis.Count = 0) Then
+        If (mis Is Nothing OrElse mis.Length = 0) Then
             Throw New ArgumentOutOfRangeException("memberName",
                                                   String.Format("Member {0} was not found in Type {1} was not found",
                                                                 memberName, className))

@@ -18,8 +18,8 @@ Public Class TimeTable
     Public Const NEXT_DISABLE_INBAND As String = "next_disable_inband"      ' next time to disable in band
     Public Const LAST_SCHEDULER_UPDATE As String = "last_scheduler_update"  ' last recorder change received
     Public Const NEXT_SUBMIT_REPORT As String = "next_submit_report"        ' next time to submit a report
-    Public Const NEXT_FULL_SYNC As String = "next_full_sync"                ' next time to sync tasks full program details, 3 days ahead
-    Public Const NEXT_INTERNET_CHECK As String = "next_internet_check"      ' last time the internet existance was checked
+    Public Const NEXT_FULL_SYNC As String = "next_full_sync"                ' next time to sync tasks full program details
+    Public Const NEXT_INTERNET_CHECK As String = "next_internet_check"      ' next time to check the internet connection
 
     ''' <summary>
     ''' Used when a time was never stored or cannot be read back. A key holding the epoch always
@@ -37,8 +37,7 @@ Public Class TimeTable
         ' UTC. Zero or negative mins makes the key expire at once. With saveValue False the new
         ' time is lost on restart unless Save or SaveAll runs later. The event is raised after the
         ' save.
-        Dim nowUtc As DateTime = DateTime.UtcNow()
-        Dim timeout_utc As DateTime = nowUtc.AddMinutes(CDbl(mins))
+        Dim timeout_utc As DateTime = DateTime.UtcNow.AddMinutes(mins)
         _timers(key) = timeout_utc
         If (saveValue) Then Save(key)
         Log.Debug("{0} set to {1} Localtime", key, timeout_utc.ToLocalTime().ToString("dd/MM/yyyy HH:mm"))
@@ -81,12 +80,10 @@ Public Class TimeTable
     ''' <summary>
     ''' Records when the last successful sync happened
     ''' </summary>
-    ''' <param name="t"></param>
-    ''' <remarks></remarks>
-    Public Shared Sub SetLastSyncTime(ByVal t As DateTime)
+    Public Shared Sub SetLastSyncTime(ByVal syncTime As DateTime)
         ' Neither saves nor raises OnTimeTableChanged. On Save, a Local or Unspecified value is
         ' converted to UTC as if it were local time.
-        _timers(LAST_SYNC) = t
+        _timers(LAST_SYNC) = syncTime
     End Sub
 
     ''' <summary>
@@ -103,14 +100,14 @@ Public Class TimeTable
     Private Shared _timers As Hashtable = New Hashtable
     Public Shared Function Load(key As String) As DateTime
         ' Default to the epoch date
-        Dim time_date_epoch As Long = UNIX_EPOCH.Ticks
+        Dim epoch_ticks As Long = UNIX_EPOCH.Ticks
         Dim time_date_utc As DateTime = New DateTime
         Try
             ' The stored value is a tick count. A count outside DateTime's range throws, and the
             ' catch falls back to the epoch.
-            time_date_utc = New DateTime(Common.SafeLoadSetting(Of Long)(key, time_date_epoch), DateTimeKind.Utc)
+            time_date_utc = New DateTime(Common.SafeLoadSetting(Of Long)(key, epoch_ticks), DateTimeKind.Utc)
         Catch ex As Exception
-            time_date_utc = New DateTime(time_date_epoch, DateTimeKind.Utc)
+            time_date_utc = New DateTime(epoch_ticks, DateTimeKind.Utc)
         End Try
         _timers(key) = time_date_utc
         Return time_date_utc

@@ -151,10 +151,10 @@ Public Class UserSettings
     Private Shared _systray As Boolean = True
     Private Shared _video_folder As String = String.Empty
     Private Shared _padding_enabled As Boolean = False
-    Private Shared _padding1 As Integer = 0
-    Private Shared _padding2 As Integer = 0
-    Private Shared _padding_type1 As String = PaddingTypeString(PaddingType.None)
-    Private Shared _padding_type2 As String = PaddingTypeString(PaddingType.None)
+    Private Shared _pre_padding As Integer = 0
+    Private Shared _post_padding As Integer = 0
+    Private Shared _pre_padding_type As String = PaddingTypeString(PaddingType.None)
+    Private Shared _post_padding_type As String = PaddingTypeString(PaddingType.None)
     Private Shared _last_task_uid As ULong = 0
 
     ' ---------------------------------------------------------------------------------
@@ -176,47 +176,47 @@ Public Class UserSettings
         Get
             ' Abs is applied here because a loaded value may be negative, as the default -120 is.
             ' Callers always see 120 in that case.
-            Return Math.Abs(_padding1)
+            Return Math.Abs(_pre_padding)
         End Get
 
         Set(ByVal Value As Integer)
             ' The field always receives the magnitude, so assigning either -90 or 90 leaves 90
             ' stored.
-            If (_padding1 = Value) Then Return
-            _padding1 = Math.Abs(Value)
+            If (_pre_padding = Value) Then Return
+            _pre_padding = Math.Abs(Value)
             RaiseEvent OnSettingChanged(MY_PRE_PADDING)
         End Set
     End Property
     Public Shared Property PrePaddingType() As String
         Get
-            Return _padding_type1
+            Return _pre_padding_type
         End Get
 
         Set(ByVal Value As String)
-            If (_padding_type1 = Value) Then Return
-            _padding_type1 = Value
+            If (_pre_padding_type = Value) Then Return
+            _pre_padding_type = Value
             RaiseEvent OnSettingChanged(MY_PRE_PADDING_TYPE)
         End Set
     End Property
     Public Shared Property PostPaddingType() As String
         Get
-            Return _padding_type2
+            Return _post_padding_type
         End Get
 
         Set(ByVal Value As String)
-            If (_padding_type2 = Value) Then Return
-            _padding_type2 = Value
+            If (_post_padding_type = Value) Then Return
+            _post_padding_type = Value
             RaiseEvent OnSettingChanged(MY_POST_PADDING_TYPE)
         End Set
     End Property
     Public Shared Property PostPadding() As Integer
         Get
-            Return Math.Abs(_padding2)
+            Return Math.Abs(_post_padding)
         End Get
 
         Set(ByVal Value As Integer)
-            If (_padding2 = Value) Then Return
-            _padding2 = Math.Abs(Value)
+            If (_post_padding = Value) Then Return
+            _post_padding = Math.Abs(Value)
             RaiseEvent OnSettingChanged(MY_POST_PADDING)
         End Set
     End Property
@@ -437,10 +437,10 @@ Public Class UserSettings
         _padding_enabled = Common.SafeLoadSetting(MY_PADDING_ENABLED, DEFAULT_PADDING_ENABLED)
         ' The raw stored number is kept, so a negative padding such as -120 survives loading. The
         ' getters hide the sign.
-        _padding1 = Common.SafeLoadSetting(MY_PRE_PADDING, DEFAULT_PRE_PADDING)
-        _padding_type1 = Common.SafeLoadSetting(MY_PRE_PADDING_TYPE, DEFAULT_PRE_PADDING_TYPE)
-        _padding2 = Common.SafeLoadSetting(MY_POST_PADDING, DEFAULT_POST_PADDING)
-        _padding_type2 = Common.SafeLoadSetting(MY_POST_PADDING_TYPE, DEFAULT_POST_PADDING_TYPE)
+        _pre_padding = Common.SafeLoadSetting(MY_PRE_PADDING, DEFAULT_PRE_PADDING)
+        _pre_padding_type = Common.SafeLoadSetting(MY_PRE_PADDING_TYPE, DEFAULT_PRE_PADDING_TYPE)
+        _post_padding = Common.SafeLoadSetting(MY_POST_PADDING, DEFAULT_POST_PADDING)
+        _post_padding_type = Common.SafeLoadSetting(MY_POST_PADDING_TYPE, DEFAULT_POST_PADDING_TYPE)
 
         _proxy_type = Common.SafeLoadSetting(MY_PROXY_TYPE, UserSettings.PROXY_TYPE_NONE)
         _proxy_host = Common.SafeLoadSetting(MY_PROXY_HOST, "")
@@ -473,10 +473,10 @@ Public Class UserSettings
         SaveSetting(MY_SYSTRAY, _systray)
 
         SaveSetting(MY_PADDING_ENABLED, _padding_enabled)
-        SaveSetting(MY_PRE_PADDING, _padding1)
-        SaveSetting(MY_PRE_PADDING_TYPE, _padding_type1)
-        SaveSetting(MY_POST_PADDING, _padding2)
-        SaveSetting(MY_POST_PADDING_TYPE, _padding_type2)
+        SaveSetting(MY_PRE_PADDING, _pre_padding)
+        SaveSetting(MY_PRE_PADDING_TYPE, _pre_padding_type)
+        SaveSetting(MY_POST_PADDING, _post_padding)
+        SaveSetting(MY_POST_PADDING_TYPE, _post_padding_type)
 
         SaveSetting(MY_LAST_TASK_UID, _last_task_uid)
 

@@ -12,7 +12,7 @@ Public Module Web
     Public Delegate Function HttpStreamHandler(ByVal response As IO.Stream) As Boolean
     Private _credential_cache As New CredentialCache()
 
-    Public Function HttpGet(ByVal URL As String, ByVal H As HttpStreamHandler) As Boolean
+    Public Function HttpGet(ByVal URL As String, ByVal handler As HttpStreamHandler) As Boolean
         ' Do an HTTP GET
 
         Dim R As System.Net.HttpWebRequest = CType(System.Net.WebRequest.Create(URL), System.Net.HttpWebRequest)
@@ -41,14 +41,14 @@ Public Module Web
         System.Net.WebRequest.DefaultWebProxy = proxy
         ' Non-success status codes throw from GetResponse. This function does not catch them, so
         ' callers must.
-        Using S As System.Net.HttpWebResponse = CType(R.GetResponse(), System.Net.HttpWebResponse)
-            Return H.Invoke(S.GetResponseStream())
+        Using response As System.Net.HttpWebResponse = CType(R.GetResponse(), System.Net.HttpWebResponse)
+            Return handler.Invoke(response.GetResponseStream())
         End Using
     End Function
 
     Public Function HttpPostFile(ByVal url As String, ByVal filename As String) As Boolean
 
-        Dim FI As New System.IO.FileInfo(filename)
+        Dim fileInfo As New System.IO.FileInfo(filename)
         Dim R As System.Net.HttpWebRequest = CType(System.Net.WebRequest.Create(url), System.Net.HttpWebRequest)
         If R Is Nothing Then
             Log.Error("failed to construct web request")
@@ -63,7 +63,7 @@ Public Module Web
         R.Timeout = 30000
         ' The length is taken before the file is opened, so the file must not change size before
         ' it is copied.
-        R.ContentLength = FI.Length
+        R.ContentLength = fileInfo.Length
         R.ContentType = "text/plain"
         R.ServicePoint.Expect100Continue = False
         R.AllowAutoRedirect = True
@@ -74,10 +74,9 @@ Public Module Web
         R.ServerCertificateValidationCallback = AddressOf CheckCertificate
         System.Net.WebRequest.DefaultWebProxy = proxy
         Try
-            Using S As IO.FileStream = IO.File.OpenRead(filename)
-                Common.CopyStream(S, R.GetRequestStream())
+            Using fileStream As IO.FileStream = IO.File.OpenRead(filename)
+                Common.CopyStream(fileStream, R.GetRequestStream())
                 Using Resp As System.Net.HttpWebResponse = CType(R.GetResponse(), System.Net.HttpWebResponse)
-                    Dim ST As IO.StreamReader = New IO.StreamReader(Resp.GetResponseStream())
                     Using FS As IO.FileStream = IO.File.Create(Common.GetAppPath("ticket-response.dat"))
                         Common.CopyStream(Resp.GetResponseStream(), FS)
                     End Using
@@ -117,8 +116,8 @@ Public Module Web
         R.ServerCertificateValidationCallback = AddressOf CheckCertificate
         System.Net.WebRequest.DefaultWebProxy = proxy
         Try
-            Using S As IO.Stream = R.GetRequestStream()
-                If S.CanWrite Then S.Write(bits, 0, bits.Length)
+            Using requestStream As IO.Stream = R.GetRequestStream()
+                If requestStream.CanWrite Then requestStream.Write(bits, 0, bits.Length)
             End Using
             R.GetResponse().Close()
             Return True
@@ -166,14 +165,13 @@ Public Module Web
                 Return A.IsResponseTo(Q) AndAlso Not A.ErrorExists
 
             ElseIf Resp.ContentType.StartsWith("text/plain") Then
-                Dim ST As New IO.StreamReader(Resp.GetResponseStream())
-                Dim S As String = ST.ReadToEnd()
-                Log.Warn(S)
+                Dim reader As New IO.StreamReader(Resp.GetResponseStream())
+                Log.Warn(reader.ReadToEnd())
             End If
         End Using
 
         ' This is reached only when no matching, error-free binary answer came back.
-        A.MessageWaitMinutes = 15
+        A.MessageWaitMinutes = Common.ERROR_WAIT_MINUTES
         Return False
     End Function
 
@@ -186,16 +184,16 @@ Public Module Web
 
         Dim proxy As IWebProxy = Nothing
         Select Case UserSettings.ProxyType
-            Case "manual"
+            Case UserSettings.PROXY_TYPE_MANUAL
                 ' Both host and port are required. Otherwise proxy stays Nothing and requests go
                 ' direct.
-                If (String.IsNullOrEmpty(UserSettings.ProxyHost) = False AndAlso String.IsNullOrEmpty(UserSettings.ProxyPort) = False) Then
+                If Not String.IsNullOrEmpty(UserSettings.ProxyHost) AndAlso Not String.IsNullOrEmpty(UserSettings.ProxyPort) Then
                     proxy = New WebProxy(UserSettings.ProxyHost, SafeToInteger(UserSettings.ProxyPort, 8080))
                     proxy.Credentials = New NetworkCredential(UserSettings.ProxyUser, UserSettings.ProxyPass, UserSettings.ProxyDomain)
 
                 End If
 
-            Case "system"
+            Case UserSettings.PROXY_TYPE_SYSTEM
                 proxy = System.Net.WebRequest.GetSystemWebProxy()
                 proxy.Credentials = New NetworkCredential(UserSettings.ProxyUser, UserSettings.ProxyPass, UserSettings.ProxyDomain)
             ' Any other ProxyType, including an empty one, means no proxy.
@@ -212,14 +210,14 @@ Public Module Web
 
         ' With "system" or "manual", a Nothing proxy or a bypassed URL is logged as "none
         ' specified".
-        If UserSettings.ProxyType = "system" OrElse UserSettings.ProxyType = "manual" Then
+        If UserSettings.ProxyType = UserSettings.PROXY_TYPE_SYSTEM OrElse UserSettings.ProxyType = UserSettings.PROXY_TYPE_MANUAL Then
             If proxy IsNot Nothing Then
-                Dim proxyUri As Uri = New Uri(GetIceLinkUrl())
-                Dim newProxy As Uri = proxy.GetProxy(proxyUri)
+                Dim serviceUri As Uri = New Uri(GetIceLinkUrl())
+                Dim proxyAddress As Uri = proxy.GetProxy(serviceUri)
                 ' GetProxy returns the destination URI itself when that URL is bypassed, so equal
                 ' URIs mean the guide service is reached directly.
-                If (Not proxyUri.Equals(newProxy)) Then
-                    Log.Info("Using a {0} proxy at {1}", UserSettings.ProxyType, newProxy.ToString())
+                If (Not serviceUri.Equals(proxyAddress)) Then
+                    Log.Info("Using a {0} proxy at {1}", UserSettings.ProxyType, proxyAddress.ToString())
                     Return
                 End If
             End If

@@ -10,7 +10,7 @@ Public Class ProxyForm
         UserSettings.ProxyPass = ProxyPassField.Text
         ' An empty password is stored as an empty string, any other is stored encrypted;
         ' UserSettings itself keeps the plain text.
-        SaveSetting("http_proxy_pass", CStr(IIf(String.IsNullOrEmpty(UserSettings.ProxyPass), "", Crypt.enc(UserSettings.ProxyPass))))
+        SaveSetting("http_proxy_pass", CStr(IIf(String.IsNullOrEmpty(UserSettings.ProxyPass), "", Crypt.Encrypt(UserSettings.ProxyPass))))
 
         UserSettings.ProxyDomain = ProxyDomainField.Text
         SaveSetting("http_proxy_domain", UserSettings.ProxyDomain)

@@ -2,9 +2,9 @@ Public Class SharedTests
 
     <Fact>
     Public Sub CryptTurnsTextIntoCipherAndBack()
-        Dim cipher As String = Crypt.enc("s3cret pass")
+        Dim cipher As String = Crypt.Encrypt("s3cret pass")
         Assert.NotEqual("s3cret pass", cipher)
-        Assert.Equal("s3cret pass", Crypt.decrypt(cipher))
+        Assert.Equal("s3cret pass", Crypt.Decrypt(cipher))
         Assert.Equal("", Common.Decrypt("not base64!"))
     End Sub
 
