@@ -59,9 +59,9 @@ Public Class MediaCenter_Win7
         Public Sub DoUpdate()
             ' A missing registry value falls back to "UntilEligible". Any string not listed
             ' below also leaves keepLength at UntilEligible.
-            Dim tv As String = My.Computer.Registry.GetValue(VideoSettingsKey, "RecordingKeepUntil", "UntilEligible")
+            Dim keepUntil As String = My.Computer.Registry.GetValue(VideoSettingsKey, "RecordingKeepUntil", "UntilEligible")
             Dim keepLength As KeepLength = KeepLength.UntilEligible
-            Select Case tv
+            Select Case keepUntil
                 Case "LatestEpisodes"
                     keepLength = KeepLength.LatestEpisodes
                 Case "OneWeek"
@@ -133,7 +133,7 @@ Public Class MediaCenter_Win7
     ''' corresponds to a Media Center channel.
     ''' </summary>
     Public Interface IChannelMatcher
-        Function Matches(ByVal a As ChannelInfo, ByVal b As Channel) As Boolean
+        Function Matches(ByVal iceChannel As ChannelInfo, ByVal mceChannel As Channel) As Boolean
     End Interface
 
     ''' <summary>
@@ -143,16 +143,16 @@ Public Class MediaCenter_Win7
     Public Class ChannelMatcherLcn
         Implements IChannelMatcher
 
-        Public Function Matches(ByVal a As ChannelInfo, ByVal b As Channel) As Boolean Implements IChannelMatcher.Matches
+        Public Function Matches(ByVal iceChannel As ChannelInfo, ByVal mceChannel As Channel) As Boolean Implements IChannelMatcher.Matches
             'match based on:  QuareTor Lcn == Media Center Lcn
-            If a Is Nothing OrElse b Is Nothing Then Return False
+            If iceChannel Is Nothing OrElse mceChannel Is Nothing Then Return False
 
-            Dim mceinfos As TuningInfos = b.TuningInfos
+            Dim mceinfos As TuningInfos = mceChannel.TuningInfos
             If mceinfos.Empty Then Return False
 
             For Each t As TuningInfo In mceinfos
                 Dim info As DvbTuningInfo = TryCast(t, DvbTuningInfo)
-                If info IsNot Nothing AndAlso info.Lcn = a.channelLcn Then Return True
+                If info IsNot Nothing AndAlso info.Lcn = iceChannel.channelLcn Then Return True
             Next
             Return False
         End Function
@@ -165,10 +165,10 @@ Public Class MediaCenter_Win7
     Public Class ChannelMatcherUid
         Implements IChannelMatcher
 
-        Public Function Matches(ByVal a As ChannelInfo, ByVal b As Channel) As Boolean Implements IChannelMatcher.Matches
+        Public Function Matches(ByVal iceChannel As ChannelInfo, ByVal mceChannel As Channel) As Boolean Implements IChannelMatcher.Matches
             'match based on:  channel uid
-            Dim uid As String = String.Format("!Channel!QuareTor!{0}_{1}", a.channelId, a.channelLcn)
-            Return b.GetUIdValue() = uid
+            Dim uid As String = String.Format("!Channel!QuareTor!{0}_{1}", iceChannel.channelId, iceChannel.channelLcn)
+            Return mceChannel.GetUIdValue() = uid
         End Function
     End Class
 
@@ -178,9 +178,9 @@ Public Class MediaCenter_Win7
     Public Class ChannelMatcherCallsign
         Implements IChannelMatcher
 
-        Public Function Matches(ByVal a As ChannelInfo, ByVal b As Channel) As Boolean Implements IChannelMatcher.Matches
+        Public Function Matches(ByVal iceChannel As ChannelInfo, ByVal mceChannel As Channel) As Boolean Implements IChannelMatcher.Matches
             'match based on:  QuareTor Channel Name == Media Center Service.CallSign
-            Return a.channelName = b.CallSign
+            Return iceChannel.channelName = mceChannel.CallSign
         End Function
     End Class
 
@@ -202,10 +202,9 @@ Public Class MediaCenter_Win7
     Private Const QUARETOR_PROVIDER = "QuareTor Pty Ltd"
     Private Const QUARETOR_PASSWORD = ""
     ''' <summary>
-    ''' Despite the name, this is the UId of the main (merged) lineup that holds every channel
-    ''' configured in Media Center.
+    ''' UId of the main (merged) lineup that holds every channel configured in Media Center.
     ''' </summary>
-    Private Const PRIMARY_PROVIDER As String = "!MCLineup!MainLineup"
+    Private Const MAIN_LINEUP As String = "!MCLineup!MainLineup"
     ''' <summary>
     ''' UId of the lineup that the imported guide data populates.
     ''' </summary>
@@ -263,7 +262,7 @@ Public Class MediaCenter_Win7
             Dim channel As Channel
             For Each MergedChan As MergedChannel In channels
                 channel = MergedChan
-                If channel IsNot Nothing AndAlso IsChannelAvailable(channel) = True Then
+                If channel IsNot Nothing AndAlso IsChannelAvailable(channel) Then
                     count = count + 1
                 End If
             Next
@@ -280,7 +279,7 @@ Public Class MediaCenter_Win7
     Private Function IsChannelAvailable(ByRef c As Channel) As Boolean
         If c Is Nothing Then Return False
         If c.Service Is Nothing Then Return False
-        If c.IsBlocked = True Then Return False
+        If c.IsBlocked Then Return False
         If c.ChannelType = ChannelType.UserHidden Then Return False
         If c.ChannelType = ChannelType.UnavailableFromProvider Then Return False
         If c.Visibility <> ChannelVisibility.Available Then Return False
@@ -331,7 +330,7 @@ Public Class MediaCenter_Win7
         Using lineups As New Lineups(OurObjectStore)
             'the default lineup contains all the available channels configured
             'in media center.
-            Dim defaultLineup As Lineup = lineups.WithUId(PRIMARY_PROVIDER)
+            Dim defaultLineup As Lineup = lineups.WithUId(MAIN_LINEUP)
             If defaultLineup Is Nothing Then
                 Common.Log.Warn("failed to access default lineup")
                 Return lcnMatch
@@ -375,7 +374,7 @@ Public Class MediaCenter_Win7
                 Next
 
                 'if we matched a channel based on lcn then skip callsign based matches..
-                If lcnMatched = True Then Continue For
+                If lcnMatched Then Continue For
 
                 'next try matching on CallSign.. 
                 If mceChannel.CallSign = iceChannel.channelName AndAlso lcnMatch.Contains(mceChannel) = False Then
@@ -434,8 +433,7 @@ Public Class MediaCenter_Win7
             config = Nothing
         End Try
 
-        Dim configured As Boolean
-        configured = CBool(If((config Is Nothing), False, Settings.IsTVConfigured))
+        Dim configured As Boolean = If(config Is Nothing, False, Settings.IsTVConfigured)
         If configured = False Then
             Common.Log.Info("media center not yet configured")
             Return False
@@ -475,7 +473,6 @@ Public Class MediaCenter_Win7
     ''' asks for the exception to be rethrown.
     ''' </summary>
     Private Function CreateOneTimeRequest(ByVal se As ScheduleEntry, ByVal channel As Channel) As OneTimeRequest
-        Dim updateDelegate As UpdateDelegate = Nothing
         Dim ret As OneTimeRequest = Nothing
         Try
             ' The Scheduler is disposed when the block exits, so the request must be refreshed
@@ -483,10 +480,7 @@ Public Class MediaCenter_Win7
             Using scheduler As New Scheduler(Util.DefaultObjectStore, ScheduleConflictSource.UserOneTime)
                 ret = scheduler.CreateOneTimeRequest(se, channel)
                 Dim delegateWrapper As New DelegateWrapper(ret, Me)
-                If updateDelegate Is Nothing Then
-                    updateDelegate = delegateWrapper.GetUpdateDelegate()
-                End If
-                ret.UpdateAndSchedule(updateDelegate, scheduler)
+                ret.UpdateAndSchedule(delegateWrapper.GetUpdateDelegate(), scheduler)
                 ret.Refresh()
                 Return ret
             End Using
@@ -631,13 +625,13 @@ Public Class MediaCenter_Win7
     ''' the task's start time.
     ''' </summary>
     Private Function FindScheduleEntry(ByVal data As SchedulerTimerTaskData) As ScheduleEntry
-        Dim channels As ChannelInfo
+        Dim iceChannel As ChannelInfo
         Try
             Dim chans As IEnumerable(Of ChannelInfo) = IceCache.Channels.ChannelById(data.channelId)
             If chans.Count = 0 Then Return Nothing
 
-            For Each channels In chans
-                Dim se As ScheduleEntry = FindScheduleEntry(channels, data.startTime.ToDateTime, data.duration.TotalMinutes)
+            For Each iceChannel In chans
+                Dim se As ScheduleEntry = FindScheduleEntry(iceChannel, data.startTime.ToDateTime, data.duration.TotalMinutes)
                 If se IsNot Nothing Then
                     Return se
                 End If
@@ -749,7 +743,7 @@ Public Class MediaCenter_Win7
         Using lineups As New Lineups(OurObjectStore)
             'the default lineup contains all the available channels configured
             'in media center.
-            Dim defaultLineup As Lineup = lineups.WithUId(PRIMARY_PROVIDER)
+            Dim defaultLineup As Lineup = lineups.WithUId(MAIN_LINEUP)
             If defaultLineup Is Nothing Then
                 Common.Log.Warn("failed to access default lineup")
                 Return Nothing
@@ -825,7 +819,7 @@ Public Class MediaCenter_Win7
     Private Function CreateTaskForScheduleEvent(ByVal e As ScheduleEvent) As SchedulerTask
         Try
             Dim channelID As String = e.GetExtendedProperty("ChannelID").ToString()
-            If String.IsNullOrEmpty(channelID) = True Then Return Nothing
+            If String.IsNullOrEmpty(channelID) Then Return Nothing
             ' A non-numeric ChannelID converts to 0 and is rejected along with a literal 0.
             Dim cid As Integer = Common.SafeToInteger(channelID, 0)
             If cid = 0 Then Return Nothing
@@ -948,7 +942,7 @@ Public Class MediaCenter_Win7
 
                 ' Update is written only when a bit actually changed, which avoids rewriting
                 ' configurations that are already off.
-                If updated = True Then
+                If updated Then
                     Common.Log.Debug("Disabling Schedule & Now/Next scan options")
                     config.Update()
                 End If
@@ -996,7 +990,7 @@ Public Class MediaCenter_Win7
             ' Using the same key as both bounds limits the range to entries with exactly this
             ' key.
             Dim key As ScheduleEntryChannelKey = New ScheduleEntryChannelKey(entry)
-            Dim cs As Assignments = TryCast(assignments.WhereKeyIsInRange(key, key), Assignments)
+            Dim cs As Assignments = assignments.WhereKeyIsInRange(key, key)
             For Each assign As Assignment In cs
                 If assign.RequestedProgram IsNot Nothing AndAlso assign.RequestedProgram.Assignment IsNot Nothing AndAlso assign.RequestedProgram.Assignment.Id = assign.Id Then
                     Return True
@@ -1018,7 +1012,7 @@ Public Class MediaCenter_Win7
         'is 'entry' already being recorded?
         Using assignments As New Assignments(Util.DefaultObjectStore)
             Dim key As ScheduleEntryChannelKey = New ScheduleEntryChannelKey(entry)
-            Dim cs As Assignments = TryCast(assignments.WhereKeyIsInRange(key, key), Assignments)
+            Dim cs As Assignments = assignments.WhereKeyIsInRange(key, key)
             For Each assign As Assignment In cs
                 If assign.RequestedProgram IsNot Nothing AndAlso assign.RequestedProgram.Assignment IsNot Nothing AndAlso assign.RequestedProgram.Assignment.Id = assign.Id Then
                     assignment = assign
@@ -1097,14 +1091,12 @@ Public Class MediaCenter_Win7
         Dim assignment As Assignment = Nothing
         ' An existing booking is reused. It is set back to ToBeRecorded and the scheduler is
         ' prompted to run.
-        If IsRecordingScheduled(se, assignment) = True Then
+        If IsRecordingScheduled(se, assignment) Then
             'amend recording keep length
             Common.Log.Info( _
                             "Amending scheduled: {0}",
                             ScheduleEntryDescription(assignment.ScheduleEntry))
-            Dim d As UpdateDelegate
-            d = Sub() assignment.State = AssignmentState.ToBeRecorded
-            assignment.Update(d)
+            assignment.Update(Sub() assignment.State = AssignmentState.ToBeRecorded)
             Scheduler.NeedToSchedule()
             RaiseTaskScheduled(task)
             Return
@@ -1168,7 +1160,7 @@ Public Class MediaCenter_Win7
             Exit Sub
         End If
 
-        If task.TaskAction <> 2 Then
+        If task.TaskAction <> SchedulerTask.SchedulerTaskAction.TA_FORGET Then
             RaiseTaskNotCancelled(task, "Task action was not RECORD!")
             Exit Sub
         End If
@@ -1195,7 +1187,7 @@ Public Class MediaCenter_Win7
             Exit Sub
         End If
 
-        'note:  we capture the state of the cancelation in MCAgent::OnScheduleEventStateChanged
+        'note:  we capture the state of the cancelation in OnScheduleEventStateChanged
         Using eventSchedule As New EventSchedule
             Dim schedulerEvent As ScheduleEvent = eventSchedule.GetScheduleEventWithId(id)
             If schedulerEvent IsNot Nothing Then
@@ -1211,7 +1203,7 @@ Public Class MediaCenter_Win7
     ''' write fails.
     ''' </summary>
     Private Function GetEpgReply(ByVal inStream As Stream) As Boolean
-        Dim filePath As String = Common.GetAppPath("epg.mxf")
+        Dim filePath As String = Common.GetAppPath(Common.FILE_EPG)
         'write the stream out to disk..
         Try
             ' FileShare.None makes a second concurrent writer fail; LoadEpg's lock prevents
@@ -1232,19 +1224,19 @@ Public Class MediaCenter_Win7
     ''' </summary>
     Public Overrides Function LoadEpg() As MediaCenter.EpgLoadStatus
 
-        Dim samplePeriod As String = "next_sync"
+        Dim loadEpgLock As String = "next_sync"
         ' String literals are interned, so every call locks the same "next_sync" instance and
         ' concurrent LoadEpg calls run one at a time.
-        Monitor.Enter(samplePeriod)
+        Monitor.Enter(loadEpgLock)
         Try
             Dim success As Boolean
-            Dim filePath As String = Common.GetAppPath("epg.mxf")
+            Dim filePath As String = Common.GetAppPath(Common.FILE_EPG)
             ' A failed download returns before any import, so an older epg.mxf left on disk is
             ' not loaded.
             success = Web.HttpGet(Common.GetEpgUrl(), AddressOf GetEpgReply)
             If success = False Then Return MediaCenter.EpgLoadStatus.LoadDownloadFailed
 
-            Dim status As QuareTor.Interactive.MediaCenter_Win7.ImportGuideResult = ImportGuideData(filePath)
+            Dim status As ImportGuideResult = ImportGuideData(filePath)
             Select Case status
                 Case ImportGuideResult.FAIL
                     Return MediaCenter.EpgLoadStatus.LoadDownloadFailed
@@ -1258,7 +1250,7 @@ Public Class MediaCenter_Win7
                     AutoMapChannelsByLcn()
                     DisableInBandGuide()
                     TriggerReindex()
-                    If UserSettings.ShowChannelLogos = True Then
+                    If UserSettings.ShowChannelLogos Then
                         CacheServiceLogos()
                     End If
                     Return MediaCenter.EpgLoadStatus.LoadSuccess
@@ -1275,7 +1267,7 @@ Public Class MediaCenter_Win7
             Return MediaCenter.EpgLoadStatus.LoadSuccess
 
         Finally
-            Monitor.Exit(samplePeriod)
+            Monitor.Exit(loadEpgLock)
         End Try
     End Function
 
@@ -1284,7 +1276,7 @@ Public Class MediaCenter_Win7
     ''' code decides whether the result is SUCCESS or FAIL.
     ''' </summary>
     Public Function ImportGuideData(ByVal mxfFile As String) As ImportGuideResult
-        Dim InstallerPath As String = String.Format("{0}\ehome\loadmxf.exe", Environment.GetEnvironmentVariable("windir"))
+        Dim loadMxfPath As String = String.Format("{0}\ehome\loadmxf.exe", Environment.GetEnvironmentVariable("windir"))
 
         ' Only the leading elements are read. An "MXF" element means there is content to
         ' import; an "empty" element before it means there is nothing new.
@@ -1307,7 +1299,7 @@ Public Class MediaCenter_Win7
 
         Using prog As New Process
             Try
-                prog.StartInfo.FileName = InstallerPath
+                prog.StartInfo.FileName = loadMxfPath
                 ' The path is quoted so that an application path containing spaces reaches
                 ' loadmxf as a single argument.
                 prog.StartInfo.Arguments = String.Format("-v -i ""{0}""", mxfFile)
@@ -1331,7 +1323,6 @@ Public Class MediaCenter_Win7
                 Next
                 prog.WaitForExit()
 
-                Dim installed As Boolean = False
                 ' Only exit code 0 counts as success.
                 If prog.ExitCode = 0 Then
                     Common.Log.Info("the EPG loaded successfully")
@@ -1341,7 +1332,7 @@ Public Class MediaCenter_Win7
                     Return ImportGuideResult.FAIL
                 End If
             Catch ex As System.Exception
-                Common.Log.Error("failed to execute {0}", InstallerPath)
+                Common.Log.Error("failed to execute {0}", loadMxfPath)
                 Common.Log.Exception(ex, Logger.LogLevels.Error)
             End Try
             Return ImportGuideResult.FAIL
@@ -1413,7 +1404,7 @@ Public Class MediaCenter_Win7
         Dim lup As Lineup = Nothing
         Try
             Using lineups As New Lineups(Microsoft.MediaCenter.Store.ObjectStore.DefaultSingleton)
-                lup = lineups.WithUId(PRIMARY_PROVIDER)
+                lup = lineups.WithUId(MAIN_LINEUP)
             End Using
         Catch ex As System.Exception
             Common.Log.Exception(ex, Logger.LogLevels.Error)
@@ -1435,27 +1426,27 @@ Public Class MediaCenter_Win7
         If mainLineup Is Nothing Then Return
 
         Dim mainLineupMerged As MergedLineup
-        Dim cma As ChannelMatcherUid = New ChannelMatcherUid
-        Dim cmb As ChannelMatcherLcn = New ChannelMatcherLcn
+        Dim uidMatcher As ChannelMatcherUid = New ChannelMatcherUid
+        Dim lcnMatcher As ChannelMatcherLcn = New ChannelMatcherLcn
         For Each ch As ChannelInfo In IceCache.Channels
-            Dim x, y As Channel
+            Dim quareTorChannel, scannedChannel As Channel
             ' This uses the UId matcher because channels in the QuareTor lineup carry the
             ' "!Channel!QuareTor!id_lcn" UId.
-            x = FindMatchingChannelInLineup(iceLineup, ch, cma)
-            If x Is Nothing Then
+            quareTorChannel = FindMatchingChannelInLineup(iceLineup, ch, uidMatcher)
+            If quareTorChannel Is Nothing Then
                 Common.Log.Debug("Attempting to Map QuareTor channel {0} Lcn {1} - no primary match", ch.channelName, ch.channelLcn)
                 Continue For
             End If
 
             ' This uses the Lcn matcher because scanned channels in the main lineup carry only
             ' DVB tuning data.
-            y = FindMatchingChannelInLineup(mainLineup, ch, cmb)
-            If y Is Nothing Then
+            scannedChannel = FindMatchingChannelInLineup(mainLineup, ch, lcnMatcher)
+            If scannedChannel Is Nothing Then
                 Common.Log.Debug("Attempting to Map QuareTor channel {0} Lcn {1} - no secondary match", ch.channelName, ch.channelLcn)
                 Continue For
             End If
 
-            Dim mc As MergedChannel = TryCast(y, MergedChannel)
+            Dim mc As MergedChannel = TryCast(scannedChannel, MergedChannel)
 
             If mc Is Nothing Then
                 Common.Log.Debug("Attempting to Map QuareTor channel {0} Lcn {1} - not a merged channel", ch.channelName, ch.channelLcn)
@@ -1477,11 +1468,11 @@ Public Class MediaCenter_Win7
             Try
                 ' The channel is remapped only when its primary channel is not already the
                 ' QuareTor channel.
-                If mc.PrimaryChannel Is Nothing OrElse mc.PrimaryChannel.Id <> x.Id Then
+                If mc.PrimaryChannel Is Nothing OrElse mc.PrimaryChannel.Id <> quareTorChannel.Id Then
                     Common.Log.Info("Mapping QuareTor channel {0} to Scanned Channel {1} Lcn {2}", ch.channelName, mc.Service.CallSign, ch.channelLcn)
                     ' The listings are added first, then the channel type, merge and Update
                     ' are applied, and finally the lineup is notified of the change.
-                    mc.AddChannelListings(x)
+                    mc.AddChannelListings(quareTorChannel)
                     mc.ChannelType = ChannelType.Merged
                     mc.FullMerge()
                     mc.Update()
@@ -1548,7 +1539,7 @@ Public Class MediaCenter_Win7
         xmlWriter.WriteStartDocument(True)
         xmlWriter.WriteStartElement("scanned_channels")
         ' The username is sent Base64-encoded from UTF-8. For example, "ab" becomes "YWI=".
-        xmlWriter.WriteAttributeString("username", Convert.ToBase64String(Encoding.UTF8.GetBytes((username))))
+        xmlWriter.WriteAttributeString("username", Convert.ToBase64String(Encoding.UTF8.GetBytes(username)))
 
         Dim tuningInfos As List(Of DvbTuningInfo)
 
@@ -1614,7 +1605,7 @@ Public Class MediaCenter_Win7
 
         ' The file name is the Base64 of the URL's UTF-16 bytes, with "/" written as "_", so the
         ' same URL always maps to the same file and a repeat download overwrites it.
-        Dim filename As String = CStr(Convert.ToBase64String(System.Text.Encoding.Unicode.GetBytes(url))).Replace("/", "_") & ".dat"
+        Dim filename As String = Convert.ToBase64String(System.Text.Encoding.Unicode.GetBytes(url)).Replace("/", "_") & ".dat"
         Dim filepath As String = cacheDir & Path.DirectorySeparatorChar & filename
 
         'obtain the file..
@@ -1675,9 +1666,9 @@ Public Class MediaCenter_Win7
                 Dim mceService As Service = ch.Service
                 If mceService Is Nothing Then Continue For
 
-                Dim g As GuideImage = mceService.LogoImage
-                If g Is Nothing Then Continue For
-                Dim p As Provider = g.Provider
+                Dim logo As GuideImage = mceService.LogoImage
+                If logo Is Nothing Then Continue For
+                Dim p As Provider = logo.Provider
                 If p Is Nothing Then Continue For
                 ' Logos from other providers are left untouched.
                 If p.Name.ToLower().Contains("quaretor") = False Then Continue For
@@ -1706,7 +1697,7 @@ Public Class MediaCenter_Win7
                 Dim succeeded = Web.HttpGet(serviceLogoUrl,
                   Function(ByVal s As Stream) As Boolean
                       Try
-                          Dim local As String = Common.GetAppPath("cache" & Path.DirectorySeparatorChar & filename)
+                          Dim local As String = Common.GetAppPath(Common.PATH_LOGO_CACHE & Path.DirectorySeparatorChar & filename)
                           Using s1 As Stream = File.Create(local)
                               CopyTo(s, s1)
                               localImageUrl = New Uri(local)
@@ -1718,7 +1709,7 @@ Public Class MediaCenter_Win7
                       Return False
                   End Function)
 
-                If succeeded = True Then
+                If succeeded Then
                     ' The logo URL is changed only after a successful download, so a failed
                     ' fetch keeps the remote URL.
                     mceService.Update(Sub() mceService.LogoImage.ImageUrl = localImageUrl.AbsoluteUri)
@@ -1773,7 +1764,7 @@ Public Class MediaCenter_Win7
             If before IsNot Nothing AndAlso before.Id = entry.Id Then Continue For 'error - will get the Ice Task..
             after = s.GetScheduleEntryBefore(entry.StartTime)
             If after IsNot Nothing AndAlso after.Id = entry.Id Then Continue For
-            If z.CheckIfProgramsMatch(x, entry, before) = True Then
+            If z.CheckIfProgramsMatch(x, entry, before) Then
                 If x.StartTime <> entry.StartTime Then
                     entry.StartTime = x.StartTime
                     changes.Add(entry)
@@ -1820,7 +1811,7 @@ Public Class MediaCenter_Win7
             Dim mc As MergedChannel = DirectCast(ch, MergedChannel)
             If mc Is Nothing Then Continue For
             If mc.HasUserMappedListings = False Then Continue For
-            If mc.IsSecondaryChannelListEmpty() = True Then Continue For
+            If mc.IsSecondaryChannelListEmpty() Then Continue For
 
             Dim t As ScheduleEntry()
             t = Service.GetScheduleEntriesBetween(Date.UtcNow, Date.UtcNow.AddHours(4))
@@ -1841,8 +1832,8 @@ Public Class MediaCenter_Win7
 
         Common.Log.Debug("Triggering reindex..")
         Try
-            Using dbhack As New WDSHelper()
-                dbhack.NotifyIndexerItemsChanged()
+            Using searchHelper As New WDSHelper()
+                searchHelper.NotifyIndexerItemsChanged()
             End Using
         Catch ex As System.Exception
             Common.Log.Exception(ex, Logger.LogLevels.Error)
@@ -1899,27 +1890,24 @@ Public Class MediaCenter_Win7
     Private Sub CheckLocallyScheduled()
 
         'process any new items from the MCEScheduler
-        Dim timeTable As EventSchedule = _scheduler
-
         'find new requests
-        For Each sevt As ScheduleEvent In timeTable.GetScheduleEvents(Date.UtcNow.AddDays(-1), Date.UtcNow.AddDays(10), ScheduleEventStates.WaitingForParentSeriesResolution)
+        For Each sevt As ScheduleEvent In _scheduler.GetScheduleEvents(Date.UtcNow.AddDays(-1), Date.UtcNow.AddDays(10), ScheduleEventStates.WaitingForParentSeriesResolution)
             ' Bookings made here, and bookings already tracked, are skipped; anything else is
             ' adopted and reported as scheduled.
             Select Case sevt.State
                 Case ScheduleEventStates.WaitingForParentSeriesResolution
-                    Dim evt As ScheduleRequest = sevt.GetScheduleRequest()
-                    If evt.OriginatorId = QUARETOR_PROVIDER Then
+                    If sevt.GetScheduleRequest().OriginatorId = QUARETOR_PROVIDER Then
                         'assigned by and managed by QuareTor
                     ElseIf IceCache.ScheduledRequests.GetTask(sevt.Id) IsNot Nothing Then
                         'MediaCenter created this task..
                     Else
                         'new task created by something else..
-                        Dim k As SchedulerTask = CreateTaskForScheduleEvent(sevt)
-                        If k IsNot Nothing Then
+                        Dim task As SchedulerTask = CreateTaskForScheduleEvent(sevt)
+                        If task IsNot Nothing Then
                             'track it internally..
-                            IceCache.ScheduledRequests.Add(New ScheduledRequest(sevt.Id, k))
+                            IceCache.ScheduledRequests.Add(New ScheduledRequest(sevt.Id, task))
                             IceCache.ScheduledRequests.Save()
-                            RaiseTaskScheduled(k)
+                            RaiseTaskScheduled(task)
                         End If
                     End If
             End Select
@@ -1962,9 +1950,9 @@ Public Class MediaCenter_Win7
     Private ReadOnly Property OurObjectStore() As ObjectStore
         Get
             Try
-                If _store Is Nothing OrElse _store.IsDisposed = True Then
+                If _store Is Nothing OrElse _store.IsDisposed Then
                     SyncLock Me
-                        If _store Is Nothing OrElse _store.IsDisposed = True Then
+                        If _store Is Nothing OrElse _store.IsDisposed Then
                             _store = ObjectStore.Open(QUARETOR_PROVIDER, QUARETOR_PASSWORD)
                             Common.Log.Debug("opened the object store..")
                         End If
