@@ -130,7 +130,7 @@ Public Class ChannelSetting : Inherits IceType
     Public Property Enabled() As Boolean
         Get
             ' Any nonzero byte reads as True.
-            Return (_enabled <> Nothing)
+            Return (_enabled <> 0)
         End Get
         Set(ByVal value As Boolean)
             _enabled = CByte(IIf(value, 1, 0))
@@ -166,7 +166,7 @@ Public Class ChannelSetting : Inherits IceType
     Public Property DisableInband() As Boolean
         Get
             ' Any nonzero byte reads as True.
-            Return (_disable_inband <> Nothing)
+            Return (_disable_inband <> 0)
         End Get
         Set(ByVal value As Boolean)
             _disable_inband = CByte(IIf(value, 1, 0))
@@ -175,7 +175,7 @@ Public Class ChannelSetting : Inherits IceType
     Public Property CustomPadding() As Boolean
         Get
             ' Any nonzero byte reads as True.
-            Return (_custom_padding <> Nothing)
+            Return (_custom_padding <> 0)
         End Get
         Set(ByVal value As Boolean)
             _custom_padding = CByte(IIf(value, 1, 0))

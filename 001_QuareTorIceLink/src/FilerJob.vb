@@ -55,10 +55,10 @@ Public Class FilerJob : Inherits Message
     ' Constructor initialized with defaults
     '
     Public Sub New()
-        ' A new job takes a fresh uid. By enum order, state 0 and op 0 are JS_UNKNOWN and FO_LIST.
+        ' A new job takes a fresh uid.
         _job_uid = NextUid()
-        _job_state = 0
-        _filer_op = 0
+        _job_state = JobStates.JS_UNKNOWN
+        _filer_op = FilerOps.FO_LIST
         _filer_args = Nothing
     End Sub
 

@@ -18,7 +18,7 @@ Public Class GetChannelsReply : Inherits Message
     '
     Public Sub New()
         ' The matching request type is this value plus &H8000.
-        messageType = &H201
+        messageType = MT_GET_CHANNELS
     End Sub
 
     ''' <summary>

@@ -9,7 +9,7 @@ Public Class GetChannelsRequest : Inherits Message
     ' Constructor
     '
     Public Sub New()
-        messageType = &H8201
+        messageType = MT_REQUEST Or MT_GET_CHANNELS
         ' Stays &HFFFF until Read replaces it, since there is no setter.
         _region_id = &HFFFF
     End Sub
@@ -28,8 +28,7 @@ Public Class GetChannelsRequest : Inherits Message
     '
     Public Overrides Function Size() As Long
         ' The region id adds 2 bytes to the base size.
-        Size = MyBase.Size() + Len(_region_id)
-        Return Size
+        Return MyBase.Size() + Len(_region_id)
     End Function
     Public Overrides Sub Read(ByVal inStream As Stream)
         MyBase.Read(inStream)

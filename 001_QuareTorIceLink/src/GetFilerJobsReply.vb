@@ -7,7 +7,7 @@ Public Class GetFilerJobsReply : Inherits Message
     '
     Public Sub New()
         ' The matching request type is this value plus &H8000.
-        messageType = &H400
+        messageType = MT_GET_FILER_JOBS
         _jobs = New IceTypeCollection(Of FilerJob)
     End Sub
 

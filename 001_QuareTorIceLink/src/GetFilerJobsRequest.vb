@@ -7,7 +7,7 @@ Public Class GetFilerJobsRequest : Inherits Message
     '
     Public Sub New()
         ' The matching reply type is this value minus &H8000.
-        messageType = &H8400
+        messageType = MT_REQUEST Or MT_GET_FILER_JOBS
         _last_job = 0
     End Sub
 

@@ -6,7 +6,7 @@ Public Class GetSchedulerTasksReply
     Inherits Message
 
     Public Sub New()
-        messageType = 768
+        messageType = MT_GET_SCHEDULER_TASKS
     End Sub
 
     Public Sub New(ByVal inStream As IO.Stream)
@@ -94,7 +94,7 @@ Public Class GetSchedulerTasksRequest
 
     Public Sub New()
         MyBase.New()
-        messageType = 33536
+        messageType = MT_REQUEST Or MT_GET_SCHEDULER_TASKS
     End Sub
 
     Public Sub New(ByVal inStream As IO.Stream)

@@ -173,8 +173,7 @@ Public Class IceDate
         B = Fix(E / 11)
         month = CInt(E + 2 - 12 * B)
         year = CInt(100 * (C - 49) + D + B)
-        Dim retDate As New DateTime(year, month, day)
-        Return retDate
+        Return New DateTime(year, month, day)
     End Function
 
     ''' <summary>
@@ -184,7 +183,6 @@ Public Class IceDate
     Public Shared Function DateToMjd(ByVal year As Integer, ByVal month As Integer, ByVal day As Integer) As UInt16
         Const timezone As Double = 0
         Dim Y As Integer, M As Integer, D As Integer, Mjd As Double
-        Dim result As UInt16
 
         ' Process year
         Y = year
@@ -202,16 +200,13 @@ Public Class IceDate
           Int(367 * (M - 2 - J * 12) / 12) - _
           3 * Int(Int(CDec(Y + 4900 + J) / 100) / 4)
 
-        Mjd = CDbl(Mjd)
-
         ' Remove timezone from date 
         Mjd += timezone / 24
         Mjd -= 0.5
 
         ' The MJD must fit 0..65535; 65535 is 22 April 2038, and later dates overflow this
         ' conversion.
-        result = CType(Mjd - 2400000.5, UInt16)
-        Return result
+        Return CType(Mjd - 2400000.5, UInt16)
     End Function
 
     ''' <summary>
@@ -300,7 +295,7 @@ Public Class IceDateTime
 
     '---- IO functions ----
     Public Overrides Function Size() As Long
-        Return _date.Size() + + _time.Size()
+        Return _date.Size() + _time.Size()
     End Function
 
     Public Overrides Sub Read(ByVal inStream As System.IO.Stream)
@@ -328,8 +323,7 @@ Public Class IceDateTime
         Get
             Dim dv As DateTime = _date.toDate()
             ' Always marked UTC, as FromDateTime stores it.
-            Dim dt As New DateTime(dv.Year, dv.Month, dv.Day, _time.Hour, _time.Minute, _time.Second, DateTimeKind.Utc)
-            Return dt
+            Return New DateTime(dv.Year, dv.Month, dv.Day, _time.Hour, _time.Minute, _time.Second, DateTimeKind.Utc)
         End Get
     End Property
 
@@ -362,7 +356,7 @@ Public Class IceType
     Public Shared Function GetU8(ByVal inStream As IO.Stream) As Byte
         ' At end of stream ReadByte returns -1, which the mask turns into &HFF, so a short stream
         ' reads 255 instead of failing.
-        Return CType((CInt(inStream.ReadByte())) And Lsb16, Byte)
+        Return CType(inStream.ReadByte() And Lsb16, Byte)
     End Function
 
     Public Shared Sub PutU8(ByVal outStream As IO.Stream, ByVal val As Byte)

@@ -53,7 +53,7 @@ Public Class Message
         _app_version = My.Application.Info.Version.ToString
         _app_name = My.Application.Info.Title
         ' Replies default to a wait of 30 minutes.
-        _message_wait_minutes = &H1E
+        _message_wait_minutes = 30
         _message_cookie = ""
         _status_message = ""
     End Sub
@@ -94,7 +94,7 @@ Public Class Message
         ' Only protocol version 2 is accepted. On any other version this throws before the
         ' strings are read, so the stream is left just past the first three header fields.
         If (_proto_version < MIN_PROTO_VERSION) OrElse (_proto_version > MAX_PROTO_VERSION) Then
-            _message_type = _message_type And &H1000
+            _message_type = _message_type And MT_REPLY_ERR
             Globals.Log.Debug("Unsupported protocol version {0} received", _proto_version)
             Throw New InvalidDataException(EX_INVALID_ICELINK_MESSAGE)
         End If
@@ -366,11 +366,11 @@ Public Class ScheduledRequest
     Inherits IceType
 
     Protected _key As String
-    Protected _val As SchedulerTask
+    Protected _task As SchedulerTask
 
     Public Sub New()
         _key = ""
-        _val = Nothing
+        _task = Nothing
     End Sub
 
     ''' <summary>
@@ -379,7 +379,7 @@ Public Class ScheduledRequest
     ''' </summary>
     Public Sub New(requestKey As String, task As SchedulerTask)
         _key = requestKey
-        _val = task
+        _task = task
     End Sub
 
     Public Sub New(inStream As Stream)
@@ -394,7 +394,7 @@ Public Class ScheduledRequest
 
     Public ReadOnly Property Task As SchedulerTask
         Get
-            Return _val
+            Return _task
         End Get
     End Property
 
@@ -402,9 +402,9 @@ Public Class ScheduledRequest
         ' A request with no task sizes as zero bytes, including its key.
         Dim totalSize As Long = 0
 
-        If _val IsNot Nothing Then
+        If _task IsNot Nothing Then
             totalSize += 4 + SafeLength(_key)
-            totalSize += _val.Size()
+            totalSize += _task.Size()
         End If
 
         Return totalSize
@@ -412,16 +412,16 @@ Public Class ScheduledRequest
 
     Public Overrides Sub Read(inStream As IO.Stream)
         _key = GetString(inStream)
-        _val = New SchedulerTask(inStream)
+        _task = New SchedulerTask(inStream)
     End Sub
 
     Public Overrides Sub Write(outStream As Stream)
         PutString(outStream, _key)
-        _val.Write(outStream)
+        _task.Write(outStream)
     End Sub
 
     Public Overrides Sub Dump(log As Logging.Logger)
-        log.Debug("key: {0}   val: {1}", _key, _val.Uid)
+        log.Debug("key: {0}   val: {1}", _key, _task.Uid)
     End Sub
 End Class
 
@@ -1068,7 +1068,7 @@ Public Class SendFilerStateReply
     Public Overrides Function IsResponseTo(request As Message) As Boolean
         ' Any SendFilerStateRequest counts as the request for this reply. No cookie or
         ' sequence is compared.
-        Return Not (TryCast(request, SendFilerStateRequest) Is Nothing)
+        Return TryCast(request, SendFilerStateRequest) IsNot Nothing
     End Function
 
     Public Property Waitingjobs() As Integer
@@ -1363,7 +1363,7 @@ Public Class SendSchedulerStateReply
     Public Overrides Function IsResponseTo(request As Message) As Boolean
         ' Any SendSchedulerStateRequest counts as the request for this reply. No cookie or
         ' sequence is compared.
-        Return Not (TryCast(request, SendSchedulerStateRequest) Is Nothing)
+        Return TryCast(request, SendSchedulerStateRequest) IsNot Nothing
     End Function
 
     Public Property WaitingTasks() As Integer
