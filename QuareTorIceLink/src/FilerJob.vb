@@ -86,7 +86,7 @@ Public Class FilerJob : Inherits Message
         Size += Len(_job_state)
         Size += Len(_filer_op)
         If Not _filer_args Is Nothing Then
-            Size += FilerArgs.Size()
+            Size += _filer_args.Size()
         End If
         Return Size
     End Function

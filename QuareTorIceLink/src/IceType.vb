@@ -171,8 +171,8 @@ Public Class IceDate
         E = Fix(80 * B / 2447)
         day = CInt(B - Int(2447 * CDec(E) / 80))
         B = Fix(E / 11)
-        month = CInt(E + 2 - 12 * B)
-        year = CInt(100 * (C - 49) + D + B)
+        month = E + 2 - 12 * B
+        year = 100 * (C - 49) + D + B
         Return New DateTime(year, month, day)
     End Function
 
@@ -393,10 +393,10 @@ Public Class IceType
 
     Public Shared Function GetS32(ByVal inStream As IO.Stream) As Integer
         ' The first byte's top bit becomes the sign: FF FF FF FE reads as -2.
-        Return CInt((CInt(GetU8(inStream)) << 24 Or _
+        Return (CInt(GetU8(inStream)) << 24 Or _
                      CInt(GetU8(inStream)) << 16 Or _
                      CInt(GetU8(inStream)) << 8 Or _
-                     CInt(GetU8(inStream))))
+                     CInt(GetU8(inStream)))
     End Function
 
     Public Shared Sub PutS32(ByVal outStream As IO.Stream, ByVal val As Integer)
@@ -434,7 +434,7 @@ Public Class IceType
     'bcd <-> byte conversions
     Public Shared Function ToBcd(ByVal val As Byte) As Byte
         ' Only 0..99 round-trip: 59 gives &H59, while tens above 9 lose their upper digit.
-        Return CType(((val \ 10 And CInt(&HF)) << 4) + ((val Mod 10) And CInt(&HF)), Byte)
+        Return CType(((val \ 10 And &HF) << 4) + ((val Mod 10) And &HF), Byte)
     End Function
 
     Public Shared Function FromBcd(ByVal val As Byte) As Byte
